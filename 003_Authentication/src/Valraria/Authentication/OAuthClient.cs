@@ -1,0 +1,224 @@
+using System.Collections.Generic;
+using System.Data;
+using System.Data.SqlClient;
+using System.Security.Cryptography;
+
+namespace Valraria.Authentication
+{
+    /// <summary>
+    /// An OAuth client row from OAuth2Client. The lower-case property names are the serialized
+    /// names.
+    /// </summary>
+    public class OAuthClient
+    {
+        #region CONSTRUCTOR
+        public OAuthClient()
+        {
+        }
+        #endregion
+
+        #region FOR XMLSERIALIZER
+        public string client_id { get; set; }
+        public string redirect_uri { get; set; }
+        public string client_secret { get; set; }
+        public string valraria_description { get; set; }
+        #endregion
+
+        #region GET CLIENT(s)
+        /// <summary>
+        /// Returns clients ordered by description. On any error it returns the rows read so far,
+        /// possibly none, and never throws.
+        /// </summary>
+        public static List<OAuthClient> GetAllClients(string connectionString)
+        {
+            List<OAuthClient> clients = new List<OAuthClient>();
+            try
+            {
+                // The connection is closed only on success. After an exception it is left for the
+                // pool or the finalizer.
+                SqlConnection dbConnection = new SqlConnection(connectionString);
+                dbConnection.Open();
+
+                SqlCommand commandConnection = dbConnection.CreateCommand();
+                commandConnection.CommandText = "SELECT [client_id], [client_secret], [redirect_uri], [valraria_description] FROM [OAuth2Client] ORDER BY [valraria_description]";
+
+                SqlDataReader dataReader = commandConnection.ExecuteReader();
+                while (dataReader.Read())
+                {
+                    OAuthClient anOAuthClient = new OAuthClient()
+                    {
+                        client_id = dataReader.GetString(0),
+                        client_secret = dataReader.IsDBNull(1) ?  null : dataReader.GetString(1),
+                        redirect_uri = dataReader.GetString(2),
+                        valraria_description = dataReader.GetString(3),
+                    };
+
+                    clients.Add(anOAuthClient);
+                }
+                dataReader.Close();
+                dbConnection.Close();
+            }
+            catch
+            {
+                // ignore problems
+            }
+            return clients;
+        }
+
+        /// <summary>
+        /// Returns null both when no client has the id and when the query fails, so callers cannot
+        /// tell the two apart.
+        /// </summary>
+        public static OAuthClient GetClientByClientId(string connectionString, string client_id)
+        {
+            OAuthClient actingClient = null;
+            try
+            {
+                SqlConnection dbConnection = new SqlConnection(connectionString);
+                dbConnection.Open();
+
+                SqlCommand commandConnection = dbConnection.CreateCommand();
+                commandConnection.CommandText = "SELECT [client_id], [client_secret], [redirect_uri], [valraria_description] FROM [OAuth2Client] WHERE [client_id]=@CLIENTID";
+				commandConnection.Parameters.Add(new SqlParameter("@CLIENTID", client_id));
+
+    			SqlDataReader dataReader = commandConnection.ExecuteReader();
+                if (dataReader.Read())
+                {
+                    actingClient = new OAuthClient()
+                    {
+                        client_id = dataReader.GetString(0),
+                        client_secret = dataReader.IsDBNull(1) ? null : dataReader.GetString(1),
+                        redirect_uri = dataReader.GetString(2),
+                        valraria_description = dataReader.GetString(3),
+                    };
+                }
+                dataReader.Close();
+                dbConnection.Close();
+            }
+            catch
+            {
+                // continue
+            }
+            return actingClient;
+        }
+        #endregion
+
+        #region SET CLIENT
+        /// <summary>
+        /// Failures, and ids that match no row, are both ignored silently.
+        /// </summary>
+        public static void DeleteClient(string connectionString, string client_id)
+        {
+            try
+            {
+                SqlConnection dbConnection = new SqlConnection(connectionString);
+                dbConnection.Open();
+
+                SqlCommand commandConnection = dbConnection.CreateCommand();
+                commandConnection.CommandText = "DELETE FROM [OAuth2Client] WHERE [client_id]=@CLIENTID";
+                commandConnection.Parameters.Add(new SqlParameter("@CLIENTID", client_id));
+                commandConnection.ExecuteNonQuery();
+                dbConnection.Close();
+            }
+            catch
+            {
+                // continue
+            }
+        }
+
+        /// <summary>
+        /// A null property gives a parameter with no value, and ExecuteNonQuery then throws. That
+        /// is swallowed, so nothing is inserted and no error is reported.
+        /// </summary>
+        public static void InsertClient(string connectionString, OAuthClient client)
+        {
+            try
+            {
+                SqlConnection dbConnection = new SqlConnection(connectionString);
+                dbConnection.Open();
+
+                SqlCommand commandConnection = dbConnection.CreateCommand();
+                commandConnection.CommandText = "INSERT INTO [OAuth2Client]([client_id], [client_secret], [redirect_uri], [valraria_description]) VALUES (@CLIENTID, @SECRET, @URI, @DESC)";
+                commandConnection.Parameters.Add(new SqlParameter("@CLIENTID", client.client_id));
+                commandConnection.Parameters.Add(new SqlParameter("@SECRET", client.client_secret));
+                commandConnection.Parameters.Add(new SqlParameter("@URI", client.redirect_uri));
+                commandConnection.Parameters.Add(new SqlParameter("@DESC", client.valraria_description));
+                commandConnection.ExecuteNonQuery();
+                dbConnection.Close();
+            }
+            catch
+            {
+                // continue
+            }
+        }
+
+        /// <summary>
+        /// Every column except client_id is overwritten, so callers must pass the full record, not
+        /// only the changed fields.
+        /// </summary>
+        public static void UpdateClient(string connectionString, OAuthClient client)
+        {
+            try
+            {
+                SqlConnection dbConnection = new SqlConnection(connectionString);
+                dbConnection.Open();
+
+                SqlCommand commandConnection = dbConnection.CreateCommand();
+                commandConnection.CommandText = "UPDATE [OAuth2Client] SET [client_secret]=@SECRET, [redirect_uri]=@URI, [valraria_description]=@DESC WHERE [client_id] = @CLIENTID";
+                commandConnection.Parameters.Add(new SqlParameter("@CLIENTID", client.client_id));
+                commandConnection.Parameters.Add(new SqlParameter("@SECRET", client.client_secret));
+                commandConnection.Parameters.Add(new SqlParameter("@URI", client.redirect_uri));
+                commandConnection.Parameters.Add(new SqlParameter("@DESC", client.valraria_description));
+                commandConnection.ExecuteNonQuery();
+                dbConnection.Close();
+            }
+            catch
+            {
+                // continue
+            }
+        }
+        #endregion
+
+        #region CLIENT ID GENERATION
+        private static RNGCryptoServiceProvider m_random = new RNGCryptoServiceProvider();
+
+        /// <summary>
+        /// Rejects bytes at or above the largest multiple of range so each result is equally
+        /// likely. With range 36: max 7, maxrange 252, so bytes 252 to 255 are drawn again. range
+        /// must be between 1 and 255, because 0 divides by zero.
+        /// </summary>
+        private static byte NextRandom(byte range)
+        {
+            int max = 255 / range;
+            int maxrange = max * range;
+            byte[] b = new byte[1];
+            do
+            {
+                m_random.GetBytes(b);
+            } while (b[0] >= maxrange);
+            return (byte)(b[0] % range);
+        }
+        /// <summary>
+        /// Builds an id from digits and lower-case letters, 36 symbols in all. For example, rand 3
+        /// gives '3' and rand 10 gives 'a'. A length of zero or less gives an empty string.
+        /// </summary>
+        public static string GenerateId(int length)
+        {
+            string value = "";
+            for (int pos = 0; pos < length; pos++)
+            {
+                byte rand = NextRandom(36);
+                if (rand < 10)
+                {
+                    value += (char)(48 + rand);
+                }
+                else
+                {
+                    value += (char)(97 + rand - 10);
+                }
+            }
+            return value;
+        }
+        #endregion
+    }
+}
