@@ -300,7 +300,7 @@ namespace Valraria.Authentication
       {
          TokenManager tokenManagerCOM = GetTokenManager();
 
-         if (!LoginManagerSQL.IdentityExists(tokenManagerCOM, sDatabase, sServer, UserID, false))
+         if (LoginManagerSQL.IdentityExists(tokenManagerCOM, sDatabase, sServer, UserID, false))
          {
                LoginManagerSQL.ChangePasswordAsAdmin(tokenManagerCOM, sDatabase, sServer, UserID, Password, flagMustChangePassword, false);
          }          

@@ -43,10 +43,10 @@ namespace Valraria.Authentication
            
             NetMaConfig netMaConfig = new NetMaConfig();
             // Pull the uid and password from the registry:
-            string uid;
             string pwd;
             string server;
-            string database = netMaConfig.GetTokenCredentials(out uid, out pwd, out server);
+            string database;
+            string uid = netMaConfig.GetTokenCredentials(out pwd, out server, out database);
 
             string connectionString = null;
             if (!bWindowsAuthentication)

@@ -371,10 +371,10 @@ namespace Valraria.Authentication.Token
             {
                 NetMaConfig netMaConfig = new NetMaConfig();
                 // Pull the uid and password from the registry:
-                string uid;
                 string pwd;
                 string server;
-                string database = netMaConfig.GetTokenCredentials(out uid, out pwd, out server);
+                string database;
+                string uid = netMaConfig.GetTokenCredentials(out pwd, out server, out database);
                 _connectionString = string.Format("SERVER={0};DATABASE={1};UID={2};PASSWORD={3}", server, database, uid, pwd);
                 _connectionStringWindows = string.Format("SERVER={0};DATABASE={1};Trusted_Connection=yes;", server, database);
             }
