@@ -113,7 +113,7 @@ Public Class ODBC_Da
         oOleAddChildCom.Parameters.Add(New Odbc.OdbcParameter("@CustomerId", Odbc.OdbcType.VarChar)).Value = CustomerId
         oOleAddChildCom.Parameters.Add(New Odbc.OdbcParameter("@ContactNo", Odbc.OdbcType.SmallInt)).Value = ContactNo
         oOleAddChildCom.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoId
-        oOleAddChildCom.Parameters.Add(New Odbc.OdbcParameter("@RentalDate", Odbc.OdbcType.VarChar)).Value = m_DaMgr.GetODBCDateString(CheckOutDate)
+        oOleAddChildCom.Parameters.Add(New Odbc.OdbcParameter("@RentalDate", Odbc.OdbcType.VarChar)).Value = m_DaMgr.GetODBCDateTimeString(CheckOutDate)
         oOleAddChildCom.Parameters.Add(New Odbc.OdbcParameter("@DueDate", Odbc.OdbcType.VarChar)).Value = m_DaMgr.GetODBCDateString(DueDate)
 
 
