@@ -101,7 +101,7 @@ namespace CustomActionVideos.Tests
         public WebForm1Tests(Site site)
         {
             // Log in through the CRM web stand-in page: it keeps the login string and the AddressBookMaster in the session.
-            string page = Post("Login.aspx", "AddressBook", "Video Store", "UserId", "MASTER", "Password", "master");
+            string page = Post("Login.aspx", "AddressBook", "Video Store", "UserId", "SALES", "Password", "sales");
             Assert.Contains("value=\"T001:0\"", page);
         }
 

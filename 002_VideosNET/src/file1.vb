@@ -20,7 +20,7 @@ Public Enum DisplayMode
 End Enum
 
 Public Const USERID As String = "MASTER"
-Public Const PASSWORD As String = "master"
+Public Const PASSWORD As String = "YOUR_PASSWORD"
 Public Const WIN_TITLE As String = "Videos (Net)"
 
 'TEXT

@@ -54,7 +54,7 @@ CREATE TABLE IF NOT EXISTS Custom_Child (
   Date3 DATETIME NULL,
   PRIMARY KEY (App_Id, Custom_Id, Custom_Number)
 );
-INSERT IGNORE INTO Users (User_Id, Password) VALUES ('MASTER', 'master'), ('SALES', 'sales');
+INSERT IGNORE INTO Users (User_Id, Password) VALUES ('MASTER', 'YOUR_PASSWORD'), ('SALES', 'sales');
 INSERT IGNORE INTO Contacts (Client_Id, Contact_Number, `Mr/Ms`, First_Name, Initial, Last_Name, Company) VALUES
   ('C0001', 0, 'Ms', 'Anna', 'B', 'Carter', 'Carter Films'),
   ('C0001', 1, 'Mr', 'David', '', 'Carter', 'Carter Films'),

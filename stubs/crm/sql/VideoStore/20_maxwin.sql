@@ -12,7 +12,7 @@ CREATE TABLE IF NOT EXISTS Notes (
 );
 -- The address book user MASTER (Users) as a login on the database server: 002's ODBC data access passes
 -- ModDef.USERID / ModDef.PASSWORD as UID/PWD.
-CREATE OR REPLACE USER 'MASTER'@'localhost' IDENTIFIED BY 'master';
-CREATE OR REPLACE USER 'MASTER'@'127.0.0.1' IDENTIFIED BY 'master';
+CREATE OR REPLACE USER 'MASTER'@'localhost' IDENTIFIED BY 'YOUR_PASSWORD';
+CREATE OR REPLACE USER 'MASTER'@'127.0.0.1' IDENTIFIED BY 'YOUR_PASSWORD';
 GRANT ALL ON VideoStore.* TO 'MASTER'@'localhost';
 GRANT ALL ON VideoStore.* TO 'MASTER'@'127.0.0.1';
