@@ -72,6 +72,10 @@ namespace IxneDor
             dataGridView1.UserDeletingRow += new DataGridViewRowCancelEventHandler(dataGridView1_UserDeletingRow);
             dataGridView1.RowValidated += new DataGridViewCellEventHandler(dataGridView1_RowValidated);
             dataGridView1.CellValidated += new DataGridViewCellEventHandler(dataGridView1_CellValidated);
+            // Mono's DataGridView raises neither RowValidated nor UserDeletingRow: a new row is taken when it
+            // is left, and the Delete key goes through the deleting handler before the grid removes the row.
+            dataGridView1.RowLeave += new DataGridViewCellEventHandler(dataGridView1_RowValidated);
+            this.KeyDown += new KeyEventHandler(EntitiesDlg_KeyDown);
 
             // Check "Company Import from Excel" option.
             string strKey = "Software\\Valraria Software\\Customization\\EXCEL";
@@ -102,6 +106,18 @@ namespace IxneDor
 
         private void dataGridView1_CellValidated(Object sender, DataGridViewCellEventArgs e)
         {
+        }
+
+        private void EntitiesDlg_KeyDown(Object sender, KeyEventArgs e)
+        {
+            if (e.KeyCode != Keys.Delete || ActiveControl != dataGridView1 || !dataGridView1.AllowUserToDeleteRows)
+                return;
+            foreach (DataGridViewRow row in dataGridView1.SelectedRows)
+            {
+                DataGridViewRowCancelEventArgs args = new DataGridViewRowCancelEventArgs(row);
+                dataGridView1_UserDeletingRow(dataGridView1, args);
+                e.Handled |= args.Cancel;
+            }
         }
 
         /// <summary>
@@ -1282,6 +1298,7 @@ namespace IxneDor
 
                         // Remember XML import file name
                         m_Integrator.m_sImportedXMLFile = fileName;
+                        LoadDataToTreeView(false);
                         m_bDeployReady = true;
                         m_bAppliedEntityCustomization = false;
                     }
