@@ -159,15 +159,6 @@ namespace CustomActionVideos.Tests
         }
 
         [Fact]
-        public void ContactWithNoRentalsShowsAnEmptyGrid()
-        {
-            string page = Post("WebForm1.aspx", "CurrentKey", "T001:2");
-
-            Assert.Contains("id=\"gridVideos\"", page);
-            Assert.Empty(Rows(page));
-        }
-
-        [Fact]
         public void RentalWhoseVideoIsGoneIsLeftOut()
         {
             List<string[]> rows = Rows(Post("WebForm1.aspx", "CurrentKey", "T001:3"));

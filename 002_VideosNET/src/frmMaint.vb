@@ -103,7 +103,7 @@ Public Class frmMaint
             End If
         End If
         If txtTitle.Text.Trim = "" Then Return ShowError(ModDef.ERROR_NEED_TITLE, txtTitle)
-        If txtYear.Text.Trim <> "" AndAlso Not IsNumeric(txtYear.Text) Then
+        If txtYear.Text.Trim <> "" AndAlso (Not IsNumeric(txtYear.Text) OrElse Math.Abs(Val(txtYear.Text)) > Short.MaxValue) Then
             Return ShowError(ModDef.ERROR_NEED_NUMBER_VALUE, txtYear)
         End If
         Return True

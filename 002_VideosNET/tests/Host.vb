@@ -4,7 +4,7 @@ Imports Interop.MaxWinLib
 ''' <summary>
 ''' Joins the plug-in's classes the way the CRM does (IWinData.BeginSession with the stand-in host
 ''' objects, ICommand for commands and window events, IMenu for the menu) and answers the dialogs
-''' the plug-in opens: message boxes with OK, other forms with the queued Answers.
+''' the plug-in opens: message boxes with OK, other forms with the queued Answers, or Cancel when none is left.
 ''' </summary>
 Friend Class Host
     Public Const ComPath As String = "DSN:MAS_VideoStore"
@@ -18,7 +18,7 @@ Friend Class Host
     Public ReadOnly BP As BPWindow
     Public ReadOnly Menu As New IMenu
     Public ReadOnly Command As New ICommand
-    ''' <summary>Texts of the message boxes (and what Answers add), in order.</summary>
+    ''' <summary>Texts of the message boxes, type names of the forms cancelled (and what Answers add), in order.</summary>
     Public ReadOnly Seen As New List(Of String)
     Public ReadOnly Answers As New Queue(Of Action(Of Form))
 
@@ -74,6 +74,7 @@ Friend Class Host
             Dim Act = Answers.Dequeue()
             Top.BeginInvoke(Sub() Act(Top))
         Else
+            Seen.Add(Top.GetType().Name)
             Top.DialogResult = DialogResult.Cancel
         End If
     End Sub

@@ -84,10 +84,11 @@ Public Class VideosTests
         Dim H = Host.Initialized(DbPath)
         H.Answers.Enqueue(Host.Fill("TagID", "T002A", "Title", ""))
         H.Answers.Enqueue(Host.Fill("TagID", "V001", "Title", "Copy"))
+        H.Answers.Enqueue(Host.Fill("TagID", "T002A", "Title", "X", "Year", "99999"))
         H.Answers.Enqueue(Host.Fill("TagID", "T002A", "Title", "Test Tape", "Year", "2001", "Genre", "Drama"))
         H.Run(Host.AddVideo)
 
-        Assert.Equal({"Title is a mandatory field.", "Duplicate or missing Tag ID."}, H.Seen)
+        Assert.Equal({"Title is a mandatory field.", "Duplicate or missing Tag ID.", "Only numeric value is accepted in this field"}, H.Seen)
         Assert.Equal({"Test Tape", "", "2001", "", "Drama", "New Release", "IN", "N/A", "N/A", "N/A", "T002A"}, H.Row("T002A"))
         Assert.Equal("Test Tape", Host.Sql("SELECT Name FROM Custom_Independent WHERE Custom_Id='T002A' AND Number2=1"))
 
@@ -98,7 +99,7 @@ Public Class VideosTests
         Assert.Equal("Test Tape 2", Host.Sql("SELECT Name FROM Custom_Independent WHERE Custom_Id='T002A'"))
 
         H.Run(Host.DeleteVideo)
-        Assert.Equal("Are you sure you want to permanently delete this video from the database?", H.Seen(2))
+        Assert.Equal("Are you sure you want to permanently delete this video from the database?", H.Seen(3))
         Assert.Null(H.Row("T002A"))
         Assert.Equal(0, CInt(Host.Sql("SELECT COUNT(*) FROM Custom_Independent WHERE Custom_Id='T002A'")))
     End Sub

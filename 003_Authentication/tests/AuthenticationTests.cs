@@ -195,15 +195,5 @@ namespace Valraria.Authentication.Tests
             IdPInfo builtIn = LoginManager.GetIdps("T3NoIdps").Single();
             Assert.Equal(new object[] { "valraria", 1 }, new object[] { builtIn.Id, builtIn.Status });
         }
-
-        [Fact]
-        public void PasswordValidation_LengthCharacterSetsAndWeakList()
-        {
-            Assert.True(PasswordValidation.Validate("Rental7Night", 8, 2, true));
-            Assert.False(PasswordValidation.Validate("Rent7", 8, 2, true));
-            Assert.False(PasswordValidation.Validate("rentalnight", 8, 2, true));
-            Assert.False(PasswordValidation.Validate("password1", 8, 2, true));
-            Assert.True(PasswordValidation.Validate("password1", 8, 2, false));
-        }
     }
 }

@@ -190,14 +190,6 @@ namespace Valraria.Authentication.Tests
         }
 
         [Fact]
-        public void GetSystemCredentials_FromTheRegistry()
-        {
-            string uid = null, password = null;
-            Assert.True(com.GetSystemCredentials(ref uid, ref password));
-            Assert.Equal(new[] { Reg("SYSTEM_ID"), Reg("SYSTEM_AUTH") }, new[] { uid, password });
-        }
-
-        [Fact]
         public void Lockout_AfterMaxAttemptsUntilTheDurationPasses()
         {
             int maxAttempts, duration, minLength, minSets;

@@ -206,6 +206,8 @@ namespace IxneDor.Tests
         public void Export_AllCustomizedOrModifiedOnly_ReloadsByImport()
         {
             Run("menu_File_Import_Click", "ImportDlg", PickFile(WriteFile("import.xml", CustomizationXml("Deal", "Firm"))));
+            // Company: customized earlier (as an opened or deployed customization is), not modified since.
+            Resource("Contact Window202Company").m_eStatus = CustomEntry.eStatus.Existing;
             string sAll = Path.Combine(m_sDir, "all.xml"), sModified = Path.Combine(m_sDir, "modified.xml");
             Run("menu_File_Export_Click", "ExportDlg", PickFile(sAll));
             Run("menu_File_Export_Click", "ExportDlg", (Action<Form>)(f =>
@@ -213,7 +215,9 @@ namespace IxneDor.Tests
                 Control<RadioButton>(f, "radioButtonModifiedOnly").Checked = true;
                 PickFile(sModified)(f);
             }));
-            Assert.Contains("Deal", File.ReadAllText(sModified));
+            Assert.Contains("custom_value=\"Deal\"", File.ReadAllText(sModified));
+            Assert.DoesNotContain("custom_value=\"Firm\"", File.ReadAllText(sModified));
+            Assert.Contains("custom_value=\"Firm\"", File.ReadAllText(sAll));
 
             Run("menu_File_Import_Click", MessageBoxForm, Answer(DialogResult.Yes), "ImportDlg", PickFile(sAll));
             Assert.Equal("Deal", Term("Sales", "Opportunity").m_sResourceCustomValue);

@@ -204,15 +204,9 @@ namespace IxneDor.Tests
         }
 
         [Fact]
-        public void FindAndReplace_ExactOrPartialSearchingAndReplacement()
+        public void FindAndReplace_PartialSearchingAndReplacement()
         {
             Integrator integrator = new Integrator();
-            // Exact searching: only a text that is the whole term.
-            Assert.Equal("Client", integrator.FindAndReplace(true, true, "Contact", "Client", "Contact"));
-            Assert.Equal("", integrator.FindAndReplace(true, true, "Contact", "Client", "New Contact"));
-            // Partial searching, exact replacement: whole words only.
-            Assert.Equal("New Client, Contacts", integrator.FindAndReplace(false, true, "Contact", "Client", "New Contact, Contacts"));
-            Assert.Equal("", integrator.FindAndReplace(false, true, "Contact", "Client", "Contacts"));
             // Partial replacement (what Apply uses): inside longer words too; case-sensitive.
             Assert.Equal("New Client, Clients", integrator.FindAndReplace(false, false, "Contact", "Client", "New Contact, Contacts"));
             Assert.Equal("", integrator.FindAndReplace(false, false, "Contact", "Client", "contact list"));

@@ -61,12 +61,12 @@ namespace IxneDor.Dialogs
             string sFile = checkBoxSaveToXML.Checked ? textBoxFileName.Text.Trim() : "";
             if (checkBoxSaveToXML.Checked && sFile.Length == 0)
             {
-                MessageBox.Show(this, "Enter the name of the XML file to save to.", Text);
+                MessageBox.Show(this, Properties.Resources.MSG_ERROR_NO_XML_FILE_NAME, Text);
                 return;
             }
             if (!checkBoxSaveToXML.Checked && !checkBoxSaveToAB.Checked)
             {
-                MessageBox.Show(this, "Choose where to save the customization.", Text);
+                MessageBox.Show(this, Properties.Resources.MSG_ERROR_NO_SAVE_TARGET, Text);
                 return;
             }
             m_sXMLFileNamePath = sFile;

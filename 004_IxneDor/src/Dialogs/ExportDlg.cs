@@ -34,7 +34,7 @@ namespace IxneDor.Dialogs
             string sFile = textBoxFileName.Text.Trim();
             if (sFile.Length == 0)
             {
-                MessageBox.Show(this, "Enter the name of the file to export to.", Text);
+                MessageBox.Show(this, Properties.Resources.MSG_ERROR_NO_EXPORT_FILE_NAME, Text);
                 return;
             }
             sFileName = sFile;

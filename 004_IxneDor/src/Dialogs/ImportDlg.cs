@@ -41,7 +41,7 @@ namespace IxneDor.Dialogs
             string sFile = textBoxFileName.Text.Trim();
             if (!File.Exists(sFile))
             {
-                MessageBox.Show(this, string.Format("The file \"{0}\" does not exist.", sFile), Text);
+                MessageBox.Show(this, string.Format(Properties.Resources.MSG_ERROR_FILE_NOT_FOUND, sFile), Text);
                 return;
             }
             sFileName = sFile;

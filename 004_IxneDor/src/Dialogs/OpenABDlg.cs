@@ -32,12 +32,12 @@ namespace IxneDor.Dialogs
         {
             if (listBoxAddressBooks.SelectedItem == null)
             {
-                MessageBox.Show(this, "Select an address book.", Text);
+                MessageBox.Show(this, Properties.Resources.MSG_ERROR_NO_ADDRESS_BOOK, Text);
                 return;
             }
             if (!m_Integrator.Login(listBoxAddressBooks.SelectedItem.ToString(), textBoxUserId.Text, textBoxPassword.Text))
             {
-                MessageBox.Show(this, "The user id or password is not correct.", Text);
+                MessageBox.Show(this, Properties.Resources.MSG_ERROR_LOGIN_FAILED, Text);
                 textBoxPassword.SelectAll();
                 textBoxPassword.Focus();
                 return;

@@ -56,8 +56,32 @@ namespace IxneDor.Properties {
             get { return ResourceManager.GetString("MSG_ERROR_DUPLICATE_ENTITY_ENTRY", resourceCulture); }
         }
 
+        internal static string MSG_ERROR_FILE_NOT_FOUND {
+            get { return ResourceManager.GetString("MSG_ERROR_FILE_NOT_FOUND", resourceCulture); }
+        }
+
         internal static string MSG_ERROR_LOAD_FILE {
             get { return ResourceManager.GetString("MSG_ERROR_LOAD_FILE", resourceCulture); }
+        }
+
+        internal static string MSG_ERROR_LOGIN_FAILED {
+            get { return ResourceManager.GetString("MSG_ERROR_LOGIN_FAILED", resourceCulture); }
+        }
+
+        internal static string MSG_ERROR_NO_ADDRESS_BOOK {
+            get { return ResourceManager.GetString("MSG_ERROR_NO_ADDRESS_BOOK", resourceCulture); }
+        }
+
+        internal static string MSG_ERROR_NO_EXPORT_FILE_NAME {
+            get { return ResourceManager.GetString("MSG_ERROR_NO_EXPORT_FILE_NAME", resourceCulture); }
+        }
+
+        internal static string MSG_ERROR_NO_SAVE_TARGET {
+            get { return ResourceManager.GetString("MSG_ERROR_NO_SAVE_TARGET", resourceCulture); }
+        }
+
+        internal static string MSG_ERROR_NO_XML_FILE_NAME {
+            get { return ResourceManager.GetString("MSG_ERROR_NO_XML_FILE_NAME", resourceCulture); }
         }
 
         internal static string MSG_NO_ENTITY_APPLIED {
