@@ -44,7 +44,7 @@ namespace CustomActionVideos
 				AbEntry abEntry = abList.Item(0);
 
 				// Read all videos from the custom independent entity which are connected to the current address book entry
-				custFilter = "EQ(ParentKey," + currentAddrBkEntryKey + ")";
+				custFilter = "EQ(ParentKey," + (abEntry == null ? "" : abEntry.Key) + ")";
 				customAccess = ab.CreateCustomAccess(loginString);
 				childCustomList = customAccess.ReadChildList(custFilter);
 
@@ -121,7 +121,7 @@ namespace CustomActionVideos
 
 			// Read all videos from the custom independent entity which are connected to the current address book entry
 			customAccess = ab.CreateCustomAccess(loginString);
-			custFilter = "EQ(ParentKey," + currentAddrBkEntryKey + ")";
+			custFilter = "EQ(ParentKey," + (abEntry == null ? "" : abEntry.Key) + ")";
 			childCustomList = customAccess.ReadChildList(custFilter);
 
 			table = new DataTable();
