@@ -226,7 +226,7 @@ Public Class COM_Da
             ' An existing genre row is updated. A video added before the Genre field existed has
             ' none, so one is inserted instead.
             If D.Select(1) Then
-                D.AlphaNumericCol = DataRow("Genre")
+                D.AlphaNumericCol = DataRow("Genre") & ""
                 If D.Update() = False Then
                     Return False
                 End If
@@ -237,7 +237,9 @@ Public Class COM_Da
                 D.AlphaNumericCol = DataRow("Genre") & ""
                 D.Type_Id = m_UDF_TypeId
 
-                D.Insert()
+                If D.Insert() = False Then
+                    Return False
+                End If
             End If
         End If
 
@@ -402,9 +404,9 @@ Public Class COM_Da
             R("Day2") = CI.Currency2
             R("Day3") = CI.Currency3
             R("Day4") = CI.Currency4
-            ' Day5 is stored as text in Text1, written with Convert.ToString at install. It must
-            ' stay parseable as a decimal here or the load throws.
-            R("Day5") = Convert.ToDecimal(CI.Text1)
+            ' Day5 is stored as text in Text1, written with Convert.ToString at install from the
+            ' data file's invariant text, so it is read back with the invariant culture.
+            R("Day5") = Convert.ToDecimal(CI.Text1, System.Globalization.CultureInfo.InvariantCulture)
             PT.Rows.Add(R)
         Loop While CI.GetNext()
 
@@ -455,6 +457,7 @@ Public Class COM_Da
                 CI_Custom.Custom_Id = CC_BPView.Text1
                 ' One rental whose video record is missing makes the whole load return Nothing.
                 If CI_Custom.Select(1) = False Then
+                    CC_BPView.EndSelect()
                     Return Nothing
                 End If
 
@@ -472,6 +475,7 @@ Public Class COM_Da
                     DR("CheckFlag") = CI_Custom.Number2
 
                     If m_UDF_Created Then
+                        D.Clear()
                         D.Client_Id = CI_Custom.Custom_Id
                         D.Contact_Number = 0
                         If D.Select(1) Then
@@ -652,10 +656,10 @@ Public Class COM_Da
                 CI_P1.App_Id = "PELRAVEL_BPViewPlugins_Price"
                 CI_P1.Custom_Id = DR_Pricing("Category")
                 CI_P1.Custom_Number = 0
-                CI_P1.Currency1 = DR_Pricing("Day1")
-                CI_P1.Currency2 = DR_Pricing("Day2")
-                CI_P1.Currency3 = DR_Pricing("Day3")
-                CI_P1.Currency4 = DR_Pricing("Day4")
+                CI_P1.Currency1 = Convert.ToDecimal(DR_Pricing("Day1"), System.Globalization.CultureInfo.InvariantCulture)
+                CI_P1.Currency2 = Convert.ToDecimal(DR_Pricing("Day2"), System.Globalization.CultureInfo.InvariantCulture)
+                CI_P1.Currency3 = Convert.ToDecimal(DR_Pricing("Day3"), System.Globalization.CultureInfo.InvariantCulture)
+                CI_P1.Currency4 = Convert.ToDecimal(DR_Pricing("Day4"), System.Globalization.CultureInfo.InvariantCulture)
                 CI_P1.Text1 = Convert.ToString(DR_Pricing("Day5"))
                 ' Insert results are not checked, so a duplicate category or video does not stop
                 ' the install.
@@ -675,12 +679,14 @@ Public Class COM_Da
                 CI_P1.Number2 = 1
                 CI_P1.Insert()
 
-                D.Clear()
-                D.Client_Id = DR_Video("Video_Id")
-                D.Contact_Number = 0
-                D.AlphaNumericCol = DR_Video("Genre") & ""
-                D.Type_Id = m_UDF_TypeId
-                D.Insert()
+                If m_UDF_Created Then
+                    D.Clear()
+                    D.Client_Id = DR_Video("Video_Id")
+                    D.Contact_Number = 0
+                    D.AlphaNumericCol = DR_Video("Genre") & ""
+                    D.Type_Id = m_UDF_TypeId
+                    D.Insert()
+                End If
             Next
 
             ' The Sys marker is written last, so Open reports the module as initialized only after
@@ -836,6 +842,7 @@ Public Class COM_Da
                 Else
                     m_UDF_Created = False
                 End If
+                DD.EndSearch()
             End If
         End If
 

@@ -89,6 +89,7 @@ Public Class IMenu
             UpdateMenuArray(1) = ModDef.MENU_INSTALL_DATA & "|1|" & "0"
             UpdateMenuArray(2) = ModDef.MENU_UNINSTALL_DATA & "|0|" & "0"
         End If
+        UpdateMenuArray(3) = ModDef.MENU_SETUP & "|1|0"
 
         deCurrentDAT = g_DataMgr.SupportedDataAccessMethod
 

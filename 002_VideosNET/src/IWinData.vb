@@ -75,7 +75,7 @@ Public Class IWinData
         Dim strId As String
         Dim nContact As Short
 
-        If g_DataAccess.BPView_Initialized = False Then
+        If g_DataAccess Is Nothing OrElse g_DataAccess.BPView_Initialized = False Then
             Return False
         End If
 

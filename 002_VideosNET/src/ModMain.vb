@@ -281,11 +281,11 @@ Friend Module ModMain
 
         IVideoDataRow = frm.VideoRow
         ' The order must match the window columns: status 7th, three "N/A" fillers, VideoId 11th.
-        ' & "" turns a null into an empty string, and a Year of 0 is shown blank.
+        ' & "" turns a null into an empty string, and a null Year or a Year of 0 is shown blank.
         Dim varValues As Object = _
         {IVideoDataRow.Item("Title") & "", _
             IVideoDataRow.Item("Director") & "", _
-            IIf(IVideoDataRow.Item("Year") = 0, "", IVideoDataRow.Item("Year")), _
+            IIf(IsDBNull(IVideoDataRow.Item("Year")) OrElse IVideoDataRow.Item("Year") = 0, "", IVideoDataRow.Item("Year")), _
             IVideoDataRow.Item("Rating") & "", _
             IVideoDataRow.Item("Genre") & "", _
             IVideoDataRow.Item("Category") & "", _
@@ -351,7 +351,7 @@ automation_error:
         Dim varValues As Object = _
         {IVideoDataRow.Item("Title") & "", _
              IVideoDataRow.Item("Director") & "", _
-             IIf(IVideoDataRow.Item("Year") = 0, "", IVideoDataRow.Item("Year")), _
+             IIf(IsDBNull(IVideoDataRow.Item("Year")) OrElse IVideoDataRow.Item("Year") = 0, "", IVideoDataRow.Item("Year")), _
              IVideoDataRow.Item("Rating") & "", _
              IVideoDataRow.Item("Genre") & "", _
              IVideoDataRow.Item("Category") & "", _

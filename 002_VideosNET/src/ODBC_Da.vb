@@ -448,9 +448,10 @@ Public Class ODBC_Da
                 PricingRow.Item("Day2") = oOleDR.Item("Day2")
                 PricingRow.Item("Day3") = oOleDR.Item("Day3")
                 PricingRow.Item("Day4") = oOleDR.Item("Day4")
-                ' Day5 is read from the text column Text1 and parsed with the current culture. A
-                ' null value makes Convert.ToDecimal throw, and the method then returns Nothing.
-                PricingRow.Item("Day5") = Convert.ToDecimal(oOleDR.Item("Day5"))
+                ' Day5 is read from the text column Text1 and parsed with the invariant culture it
+                ' was installed in. A null value makes Convert.ToDecimal throw, and the method then
+                ' returns Nothing.
+                PricingRow.Item("Day5") = Convert.ToDecimal(oOleDR.Item("Day5"), System.Globalization.CultureInfo.InvariantCulture)
                 PricingDataTable.Rows.Add(PricingRow)
             End While
 

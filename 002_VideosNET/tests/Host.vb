@@ -11,7 +11,7 @@ Friend Class Host
     Public Const OdbcPath As String = "/var/crm/Video Store"
     Public Const WindowOpen = 201, WindowClose = 202, RowChanged = 203
     Public Const CheckInOut = 11, ShowAll = 12, AddVideo = 13, EditVideo = 14, DeleteVideo = 15
-    Public Const InstallData = 17, UninstallData = 18, InstallUdf = 19
+    Public Const Setup = 16, InstallData = 17, UninstallData = 18, InstallUdf = 19
 
     Public ReadOnly App As Interop.MaxWinLib.Application
     Public ReadOnly Rec As CurrentRecord

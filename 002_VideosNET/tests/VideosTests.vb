@@ -169,7 +169,11 @@ Public Class VideosTests
             H.Run(Host.ShowAll)
         End Try
         H.Run(Host.WindowClose)
-        Assert.Equal({"0|0", "0|0", "0|0"}, Array.ConvertAll({Host.CheckInOut, Host.InstallData, Host.InstallUdf}, AddressOf H.MenuState))
+        Assert.Equal({"0|0", "0|0", "0|0", "0|0"}, Array.ConvertAll({Host.CheckInOut, Host.InstallData, Host.InstallUdf, Host.Setup}, AddressOf H.MenuState))
+        ' Without data access the window has no rows; opened again, it offers Setup again.
+        Assert.False(New IWinData().ResetRow())
+        H.Run(Host.WindowOpen)
+        Assert.Equal("1|0", H.MenuState(Host.Setup))
     End Sub
 
     ' The price is the category's DayN price; an unknown category gives -1 and a message.
@@ -190,5 +194,23 @@ Public Class VideosTests
                     End Sub)
         Assert.Equal({"$1.99", "$2.99", "$3.49", "$3.99", "$4.49", "$-1.00"}, Prices)
         Assert.Equal({"The selected price category is not defined in the database."}, H.Seen)
+
+        ' A locale that writes decimals with a comma installs and reads the same prices.
+        Dim Culture = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            H.Run(Host.UninstallData)
+            H.Run(Host.InstallData)
+            Prices.Clear()
+            H.Answering(Sub()
+                            Dim Form As New frmRent(Videos.Rows.Add("Z", "Classic"))
+                            Prices.Add(Form.Controls("Price").Text)
+                            DirectCast(Form.Controls("Days"), ComboBox).SelectedItem = 5
+                            Prices.Add(Form.Controls("Price").Text)
+                        End Sub)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = Culture
+        End Try
+        Assert.Equal({"$1,99", "$4,49"}, Prices)
     End Sub
 End Class
