@@ -87,6 +87,7 @@ namespace IxneDor
             {
                 Object Value = regKey.GetValue("");
                 string sValue = (Value == null) ? "" : Value.ToString();
+                regKey.Close();
 
                 if (sValue.ToLower().ToString() != "yes")
                 {
@@ -300,9 +301,13 @@ namespace IxneDor
                 if (bIsDup)
                 {
                     MessageBox.Show(sErrMsg);
-                    dataGridView1.CurrentCell = dataGridView1.Rows[e.RowIndex].Cells[e.ColumnIndex];
-                    dataGridView1.Rows[e.RowIndex].Cells[e.ColumnIndex].Value = "";   // Override value
+                    dataGridView1.CurrentCell = dataGridView1.Rows[e.RowIndex].Cells[(int)ColumnDef.DefaultStringColumn];
+                    dataGridView1.Rows[e.RowIndex].Cells[(int)ColumnDef.DefaultStringColumn].Value = "";   // Override value
                     currentEntry.m_sResourceDefaultValue = "";
+                    // The refused entry leaves the entity, and the row is taken again once a new default is typed.
+                    if (customEntries != null && customEntries.ContainsKey(sDefaultString) && customEntries[sDefaultString] == currentEntry)
+                        customEntries.Remove(sDefaultString);
+                    dataGridView1.Rows[e.RowIndex].Tag = null;
                 }
             }
         }
@@ -866,7 +871,7 @@ namespace IxneDor
                     else
                     {
                         dataGridView1.AllowUserToAddRows = true;
-                        bIconBars = true;
+                        bIconBars = false;
                     }
 
                     while (ce != null)

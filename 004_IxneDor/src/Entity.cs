@@ -436,8 +436,8 @@ namespace IxneDor
 
         /// <summary>
         /// Builds an import entry in the caller's temporary dictionary and not in this entity. A
-        /// null dictionary makes this do nothing, and a key that is already present keeps its first
-        /// entry.
+        /// null dictionary makes this do nothing, and a later entry with a key already present
+        /// replaces the earlier one.
         /// </summary>
         public void AddTempResourceEntry(string sDefault, string sCustom, SortedDictionary<string,object> oSort )
         {           
@@ -456,12 +456,10 @@ namespace IxneDor
 
              // A new entry has no ID set here, so the key comes mostly from the default value.
              sName = rString.m_sResourceID + rString.m_sResourceDefaultValue;
-             // This removes any entry with the same key from the master list, even though the new
-             // entry is added only to oSort.
-             if (m_arrayReourceEntries.ContainsKey(sName))
+             if (oSort.ContainsKey(sName))
              {
                 // Resource string with same ID and same default value will be the same resource string.
-                m_arrayReourceEntries.Remove(sName);
+                oSort.Remove(sName);
             }
 
             rString.m_eResourceCategory = CustomizationResType.TempImport;

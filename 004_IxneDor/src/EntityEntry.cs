@@ -25,7 +25,7 @@ namespace IxneDor
         {
             //check if entity value
 
-            if (xReader.NodeType != XmlNodeType.Element && xReader.Name != Customization.XmlTag_Customization_Entity)
+            if (xReader.NodeType != XmlNodeType.Element || xReader.Name != Customization.XmlTag_Customization_Entity)
                 return false;
             //found entry, get name attribute
             bool bFound = false;
@@ -91,7 +91,7 @@ namespace IxneDor
         public bool LoadEntityEntryFromXML(XmlTextReader xReader, bool bAsDefault)
         {
             //check if entity value
-            if (xReader.NodeType != XmlNodeType.Element && xReader.Name != Customization.XmlTag_Customization_Entity)
+            if (xReader.NodeType != XmlNodeType.Element || xReader.Name != Customization.XmlTag_Customization_Entity)
                 return false;
 
             //if we found an entity, start looking for entries

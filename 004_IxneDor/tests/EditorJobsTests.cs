@@ -148,6 +148,11 @@ namespace IxneDor.Tests
             Answering(() => { Type(m_grid.NewRowIndex, 0, "calendar"); LeaveRow(); }, DialogResult.OK);
             Assert.Equal(new[] { String.Format(Texts.GetString("MSG_ERROR_DUPLICATE_ENTITY_ENTRY"), "Calendar", "Activities") }, m_messages);
             Assert.DoesNotContain("calendar", Column(0));
+            // The refused term is not kept; its row takes the next default typed into it.
+            Assert.False(Integrator.m_oEnity.GetEntities()["Sales"].GetStringEntries().ContainsKey("calendar"));
+            Type(Row("").Index, 0, "Forecast");
+            LeaveRow();
+            Assert.Equal(CustomEntry.eStatus.Modified, Term("Sales", "Forecast").m_eStatus);
         }
 
         [Fact]
@@ -230,7 +235,7 @@ namespace IxneDor.Tests
         [Fact]
         public void DuplicateDefault_EditedIntoAnAddedTerm_PutsItsDefaultBack_IconBarsAreNotCompared()
         {
-            // Loaded terms show their defaults read-only; a term added since can still be edited.
+            // Defaults can be edited, of an added term as of a loaded one; only Icon Bars' are read-only.
             SelectEntity("Service");
             Type(m_grid.NewRowIndex, 0, "Ticket");
             LeaveRow();
@@ -243,6 +248,9 @@ namespace IxneDor.Tests
             Answering(() => Type(iRow, 0, "Marketing"));
             Assert.Single(m_messages);
             Assert.Equal("Marketing", Term("Service", "Ticket").m_sResourceDefaultValue);
+
+            Type(Row("Cases").Index, 0, "Tickets");
+            Assert.Equal("Tickets", Term("Service", "Cases").m_sResourceDefaultValue);
         }
 
         const string Sample = "<customization version=\"2.0\"><entities><entity class=\"Sales\">" +
