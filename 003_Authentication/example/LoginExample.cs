@@ -58,8 +58,8 @@ namespace Example
             Show("LoginServiceAuth", com.LoginServiceAuth(AddressBook, ref token) + " token=" + token);
             ShowIdentity(com, token);
 
-            Show("RevokeAccessToken (own user)", com.RevokeAccessToken(loginToken, LoginUser));
             Show("RevokeAccessToken (" + WindowsUser + ")", com.RevokeAccessToken(loginToken, WindowsUser));
+            Show("RevokeAccessToken (own user)", com.RevokeAccessToken(loginToken, LoginUser));
             ShowIdentity(new LoginManagerCOM(), windowsToken);
             ShowIdentity(new LoginManagerCOM(), loginToken);
 

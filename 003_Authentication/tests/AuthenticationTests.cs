@@ -85,11 +85,18 @@ namespace Valraria.Authentication.Tests
             Assert.Matches("^[0-9a-z]{16}$", id);
             OAuthClient.InsertClient(cs, new OAuthClient { client_id = id, client_secret = "s1", redirect_uri = "http://x/1", valraria_description = "T3 client" });
             Assert.Contains(OAuthClient.GetAllClients(cs), c => c.client_id == id && c.client_secret == "s1");
+            Assert.Throws<SqlException>(() => OAuthClient.InsertClient(cs, new OAuthClient { client_id = id, client_secret = "s3", redirect_uri = "http://x/3", valraria_description = "T3 again" }));
             OAuthClient.UpdateClient(cs, new OAuthClient { client_id = id, client_secret = "s2", redirect_uri = "http://x/2", valraria_description = "T3 renamed" });
             OAuthClient read = OAuthClient.GetClientByClientId(cs, id);
             Assert.Equal(new[] { "s2", "http://x/2", "T3 renamed" }, new[] { read.client_secret, read.redirect_uri, read.valraria_description });
             OAuthClient.DeleteClient(cs, id);
             Assert.Null(OAuthClient.GetClientByClientId(cs, id));
+            // A public client has no secret.
+            OAuthClient.InsertClient(cs, new OAuthClient { client_id = id, redirect_uri = "http://x/4", valraria_description = "T3 public" });
+            OAuthClient.UpdateClient(cs, new OAuthClient { client_id = id, redirect_uri = "http://x/5", valraria_description = "T3 public" });
+            read = OAuthClient.GetClientByClientId(cs, id);
+            Assert.Equal(new[] { null, "http://x/5" }, new[] { read.client_secret, read.redirect_uri });
+            OAuthClient.DeleteClient(cs, id);
         }
 
         [Fact]
@@ -135,6 +142,8 @@ namespace Valraria.Authentication.Tests
             Assert.Equal(TestDb.Book, refreshes.GetDatabase(rotated));
             refreshes.RevokeRefreshToken(rotated);
             Assert.Null(refreshes.IssueNewAccessToken(rotated, "t3client", out refresh, tokens));
+            // An insert the table refuses (no client) is reported, not answered with a token never stored.
+            Assert.Throws<SqlException>(() => refreshes.GetRefreshToken(User, TestDb.Book, TestDb.Server, null, 7, false, false));
         }
 
         [Fact]

@@ -106,17 +106,17 @@ namespace Valraria.Authentication.Tests
         }
 
         [Fact]
-        public void RevokeAccessToken_RevokesAnotherUsersTokensNotOnesOwn()
+        public void RevokeAccessToken_RevokesOnesOwnTokensNotAnotherUsers()
         {
             NewUser("LMC_REV1", "Video.Store7");
             NewUser("LMC_REV2", "Video.Store7");
             string other = null;
             Assert.True(com.Login(Book, "LMC_REV1", "Video.Store7", ref dbStatus, ref errorCode, ref token));
             Assert.True(com.Login(Book, "LMC_REV2", "Video.Store7", ref dbStatus, ref errorCode, ref other));
-            Assert.False(com.RevokeAccessToken(token, "LMC_REV1"));
-            Assert.True(com.RevokeAccessToken(token, "LMC_REV2"));
-            Assert.Null(Identity(other));
-            Assert.NotNull(Identity(token));
+            Assert.False(com.RevokeAccessToken(token, "LMC_REV2"));
+            Assert.NotNull(Identity(other));
+            Assert.True(com.RevokeAccessToken(token, "LMC_REV1"));
+            Assert.Null(Identity(token));
         }
 
         [Fact]
@@ -135,7 +135,9 @@ namespace Valraria.Authentication.Tests
             Assert.True(com.ChangePassword(Book, server, "LMC_CHANGE", "Video.Store9", false));
             Assert.False(com.Login(Book, "LMC_CHANGE", "Video.Store7", ref dbStatus, ref errorCode, ref token));
             Assert.True(com.Login(Book, "LMC_CHANGE", "Video.Store9", ref dbStatus, ref errorCode, ref token));
-            com.ChangePassword(Scratch, server, "LMC_NONE", "Video.Store9", false);
+            Assert.False(com.ChangePassword(Book, server, "LMC_CHANGE", "", false));
+            Assert.True(com.Login(Book, "LMC_CHANGE", "Video.Store9", ref dbStatus, ref errorCode, ref token));
+            Assert.False(com.ChangePassword(Scratch, server, "LMC_NONE", "Video.Store9", false));
             Assert.False(LoginManagerSQL.IdentityExists(null, Scratch, server, "LMC_NONE", false));
         }
 

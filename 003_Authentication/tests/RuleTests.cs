@@ -121,15 +121,18 @@ namespace Valraria.Authentication.Tests
             const string list = "SELECT eValue FROM MaConfig WHERE eFile = '' AND eSection = 'Global Settings' AND eKey = 'COMMON_WORKSPACES'";
             const string setList = "UPDATE MaConfig SET eValue = @P0 WHERE eFile = '' AND eSection = 'Global Settings' AND eKey = 'COMMON_WORKSPACES'";
             string workspaces = (string)TestDb.Sql(list);
-            TestDb.Sql("DELETE FROM MaConfig WHERE eSection IN ('T3Books', 'T3Access', 'T3Partial', 'T3Unlisted')");
+            TestDb.Sql("DELETE FROM MaConfig WHERE eSection IN ('T3Books', 'T3Access', 'T3Partial', 'T3Unlisted', 'T3Other')");
             foreach (var ws in new[] { new[] { "T3Books", "SqlServer", "T3 Books" }, new[] { "T3Access", "Access", "T3 Access" },
                 new[] { "T3Partial", "SqlServer", "" }, new[] { "T3Unlisted", "SqlServer", "T3 Unlisted" } })
                 TestDb.Sql("INSERT INTO MaConfig (eFile, eSection, eKey, eValue) VALUES ('', @P0, 'DB_NAME', @P1), ('', @P0, 'DB_SERVER', @P2), " +
                     "('', @P0, 'DB_SYS_TYPE', @P3), ('', @P0, 'DB_USERFRIENDLY_NAME', @P4), ('', @P0, 'USE_NT_AUTHENTICATION', 'no')",
                     ws[0], ws[0] + "Db", TestDb.Server, ws[1], ws[2]);
+            // A section of another file is no workspace.
+            TestDb.Sql("INSERT INTO MaConfig (eFile, eSection, eKey, eValue) VALUES ('T3.ini', 'T3Other', 'DB_NAME', 'T3OtherDb'), ('T3.ini', 'T3Other', 'DB_SERVER', @P0), " +
+                "('T3.ini', 'T3Other', 'DB_SYS_TYPE', 'SqlServer'), ('T3.ini', 'T3Other', 'DB_USERFRIENDLY_NAME', 'T3 Other')", TestDb.Server);
             try
             {
-                TestDb.Sql(setList, workspaces + ",T3.Books,,T3Access,T3Partial,");
+                TestDb.Sql(setList, workspaces + ",T3.Books,,T3Access,T3Partial,T3Other,");
                 var books = LoginManager.GetDatabaseList(false);
                 DatabaseInfo t3 = books.Single(b => b.Database.StartsWith("T3"));
                 Assert.Equal(new object[] { "T3BooksDb", "T3 Books", false }, new object[] { t3.Database, t3.DisplayName, t3.WindowsAuthentication });

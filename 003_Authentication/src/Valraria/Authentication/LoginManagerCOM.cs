@@ -302,9 +302,9 @@ namespace Valraria.Authentication
 
          if (LoginManagerSQL.IdentityExists(tokenManagerCOM, sDatabase, sServer, UserID, false))
          {
-               LoginManagerSQL.ChangePasswordAsAdmin(tokenManagerCOM, sDatabase, sServer, UserID, Password, flagMustChangePassword, false);
+               return LoginManagerSQL.ChangePasswordAsAdmin(tokenManagerCOM, sDatabase, sServer, UserID, Password, flagMustChangePassword, false);
          }          
-         return true;
+         return false;
       }
       #region TokenManager
       private TokenManager GetTokenManager(bool useWindowsAuthentication = false)
@@ -368,7 +368,7 @@ namespace Valraria.Authentication
 
          System.Diagnostics.Trace.WriteLine(string.Format(">MxAuth::RevokeAccessToken {0} {1} {2} - Identity", strServer, strDatabase, uid));
 
-         if (uid == userId)
+         if (uid != userId)
          {
             return false;
          }

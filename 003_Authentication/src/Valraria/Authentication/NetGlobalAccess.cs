@@ -82,13 +82,13 @@ namespace Valraria.Authentication
                 using (SqlCommand objECommand = objECon.CreateCommand())
                 {
                     // Select all databases in the workspaces involved
-                    string sSelect = "SELECT [eSection], [eKey], [eValue] FROM [MaConfig]";
-                    // The filter is only added when a workspace was requested. Without it the
-                    // query reads every MaConfig row, and the workspace list above then picks the
-                    // sections to use.
+                    string sSelect = "SELECT [eSection], [eKey], [eValue] FROM [MaConfig] WHERE [eFile] = ''";
+                    // The section filter is only added when a workspace was requested. Without it
+                    // the query reads every section whose eFile is empty, and the workspace list
+                    // above then picks the sections to use.
                     if (sUsedWorkspace != null)
                     {
-                        sSelect += " WHERE [eFile] = '' AND [eSection] = @FILTER";
+                        sSelect += " AND [eSection] = @FILTER";
                     }
                     objECommand.CommandText = sSelect;
                     if (sUsedWorkspace != null)

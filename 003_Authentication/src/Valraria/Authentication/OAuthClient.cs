@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 using System.Data;
 using System.Data.SqlClient;
@@ -26,17 +27,13 @@ namespace Valraria.Authentication
 
         #region GET CLIENT(s)
         /// <summary>
-        /// Returns clients ordered by description. On any error it returns the rows read so far,
-        /// possibly none, and never throws.
+        /// Returns clients ordered by description. An error reaches the caller.
         /// </summary>
         public static List<OAuthClient> GetAllClients(string connectionString)
         {
             List<OAuthClient> clients = new List<OAuthClient>();
-            try
+            using (SqlConnection dbConnection = new SqlConnection(connectionString))
             {
-                // The connection is closed only on success. After an exception it is left for the
-                // pool or the finalizer.
-                SqlConnection dbConnection = new SqlConnection(connectionString);
                 dbConnection.Open();
 
                 SqlCommand commandConnection = dbConnection.CreateCommand();
@@ -58,23 +55,17 @@ namespace Valraria.Authentication
                 dataReader.Close();
                 dbConnection.Close();
             }
-            catch
-            {
-                // ignore problems
-            }
             return clients;
         }
 
         /// <summary>
-        /// Returns null both when no client has the id and when the query fails, so callers cannot
-        /// tell the two apart.
+        /// Returns null when no client has the id; an error reaches the caller.
         /// </summary>
         public static OAuthClient GetClientByClientId(string connectionString, string client_id)
         {
             OAuthClient actingClient = null;
-            try
+            using (SqlConnection dbConnection = new SqlConnection(connectionString))
             {
-                SqlConnection dbConnection = new SqlConnection(connectionString);
                 dbConnection.Open();
 
                 SqlCommand commandConnection = dbConnection.CreateCommand();
@@ -95,23 +86,18 @@ namespace Valraria.Authentication
                 dataReader.Close();
                 dbConnection.Close();
             }
-            catch
-            {
-                // continue
-            }
             return actingClient;
         }
         #endregion
 
         #region SET CLIENT
         /// <summary>
-        /// Failures, and ids that match no row, are both ignored silently.
+        /// An id that matches no row is ignored; a failure reaches the caller.
         /// </summary>
         public static void DeleteClient(string connectionString, string client_id)
         {
-            try
+            using (SqlConnection dbConnection = new SqlConnection(connectionString))
             {
-                SqlConnection dbConnection = new SqlConnection(connectionString);
                 dbConnection.Open();
 
                 SqlCommand commandConnection = dbConnection.CreateCommand();
@@ -120,35 +106,26 @@ namespace Valraria.Authentication
                 commandConnection.ExecuteNonQuery();
                 dbConnection.Close();
             }
-            catch
-            {
-                // continue
-            }
         }
 
         /// <summary>
-        /// A null property gives a parameter with no value, and ExecuteNonQuery then throws. That
-        /// is swallowed, so nothing is inserted and no error is reported.
+        /// A null secret (a public client) is stored as NULL. A failure, such as an id that is
+        /// already registered, reaches the caller.
         /// </summary>
         public static void InsertClient(string connectionString, OAuthClient client)
         {
-            try
+            using (SqlConnection dbConnection = new SqlConnection(connectionString))
             {
-                SqlConnection dbConnection = new SqlConnection(connectionString);
                 dbConnection.Open();
 
                 SqlCommand commandConnection = dbConnection.CreateCommand();
                 commandConnection.CommandText = "INSERT INTO [OAuth2Client]([client_id], [client_secret], [redirect_uri], [valraria_description]) VALUES (@CLIENTID, @SECRET, @URI, @DESC)";
                 commandConnection.Parameters.Add(new SqlParameter("@CLIENTID", client.client_id));
-                commandConnection.Parameters.Add(new SqlParameter("@SECRET", client.client_secret));
+                commandConnection.Parameters.Add(new SqlParameter("@SECRET", client.client_secret == null ? (object)DBNull.Value : client.client_secret));
                 commandConnection.Parameters.Add(new SqlParameter("@URI", client.redirect_uri));
                 commandConnection.Parameters.Add(new SqlParameter("@DESC", client.valraria_description));
                 commandConnection.ExecuteNonQuery();
                 dbConnection.Close();
-            }
-            catch
-            {
-                // continue
             }
         }
 
@@ -158,23 +135,18 @@ namespace Valraria.Authentication
         /// </summary>
         public static void UpdateClient(string connectionString, OAuthClient client)
         {
-            try
+            using (SqlConnection dbConnection = new SqlConnection(connectionString))
             {
-                SqlConnection dbConnection = new SqlConnection(connectionString);
                 dbConnection.Open();
 
                 SqlCommand commandConnection = dbConnection.CreateCommand();
                 commandConnection.CommandText = "UPDATE [OAuth2Client] SET [client_secret]=@SECRET, [redirect_uri]=@URI, [valraria_description]=@DESC WHERE [client_id] = @CLIENTID";
                 commandConnection.Parameters.Add(new SqlParameter("@CLIENTID", client.client_id));
-                commandConnection.Parameters.Add(new SqlParameter("@SECRET", client.client_secret));
+                commandConnection.Parameters.Add(new SqlParameter("@SECRET", client.client_secret == null ? (object)DBNull.Value : client.client_secret));
                 commandConnection.Parameters.Add(new SqlParameter("@URI", client.redirect_uri));
                 commandConnection.Parameters.Add(new SqlParameter("@DESC", client.valraria_description));
                 commandConnection.ExecuteNonQuery();
                 dbConnection.Close();
-            }
-            catch
-            {
-                // continue
             }
         }
         #endregion

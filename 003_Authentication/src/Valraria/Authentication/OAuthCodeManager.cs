@@ -180,9 +180,15 @@ namespace Valraria.Authentication
 
                 info.issued_refresh_token = refresh_token = refreshManager.GetRefreshToken(info.UserId, info.Database, info.Server, info.client_id, info.scopeFlags, code.EndsWith("w"), PKCE);
 
-                // Saving the issued tokens is what makes a later reuse detectable. If this update
-                // fails silently, the code can be exchanged again.
-                UpdateCodeSQL(info);
+                // Saving the issued tokens is what makes a later reuse detectable. The update saves
+                // them only while the code has none, so of two exchanges at the same time the later
+                // one revokes its own pair and is then handled as a reuse.
+                if (!UpdateCodeSQL(info))
+                {
+                    tokenManager.RevokeToken(info.issued_token);
+                    refreshManager.RevokeRefreshToken(refresh_token);
+                    return IssueToken(code, out refresh_token, client_id, tokenManager, refreshManager, PKCE);
+                }
 
                 return info.issued_token;
             }
@@ -222,41 +228,34 @@ namespace Valraria.Authentication
 
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection conn = new SqlConnection(m_ConnectionString))
                 {
-                    using (SqlConnection conn = new SqlConnection(m_ConnectionString))
+                    conn.Open();
+                    SqlCommand cmd = conn.CreateCommand();
+                    cmd.CommandText = "SELECT code, client_id, scope, code_expiry, code_challenge, code_challenge_method, [UserId], [Database], [Server], issued_token, issued_refresh_token FROM " + m_SQLTableName + " WHERE code=@CODE";
+                    cmd.Parameters.Add(new SqlParameter("@CODE", code));
+
+                    using (SqlDataReader reader = cmd.ExecuteReader())
                     {
-                        conn.Open();
-                        SqlCommand cmd = conn.CreateCommand();
-                        cmd.CommandText = "SELECT code, client_id, scope, code_expiry, code_challenge, code_challenge_method, [UserId], [Database], [Server], issued_token, issued_refresh_token FROM " + m_SQLTableName + " WHERE code=@CODE";
-                        cmd.Parameters.Add(new SqlParameter("@CODE", code));
-
-                        using (SqlDataReader reader = cmd.ExecuteReader())
+                        if (reader.Read())
                         {
-                            if (reader.Read())
+                            info = new OAuthCodeInfo
                             {
-                                info = new OAuthCodeInfo
-                                {
-                                    code = reader.GetString(0),
-                                    client_id = reader.GetString(1),
-                                    scopeFlags = (UInt32)reader.GetInt32(2),
-                                    code_expiry = reader.GetDateTime(3),
-                                    code_challenge = reader.IsDBNull(4) ? null : reader.GetString(4),
-                                    code_challenge_method = reader.IsDBNull(5) ? null : reader.GetString(5),
-                                    UserId = reader.GetString(6),
-                                    Database = reader.GetString(7),
-                                    Server = reader.GetString(8),
-                                    issued_token = reader.IsDBNull(9) ? null : reader.GetString(9),
-                                    issued_refresh_token = reader.IsDBNull(10) ? null : reader.GetString(10)
-                                };
-                            }
+                                code = reader.GetString(0),
+                                client_id = reader.GetString(1),
+                                scopeFlags = (UInt32)reader.GetInt32(2),
+                                code_expiry = reader.GetDateTime(3),
+                                code_challenge = reader.IsDBNull(4) ? null : reader.GetString(4),
+                                code_challenge_method = reader.IsDBNull(5) ? null : reader.GetString(5),
+                                UserId = reader.GetString(6),
+                                Database = reader.GetString(7),
+                                Server = reader.GetString(8),
+                                issued_token = reader.IsDBNull(9) ? null : reader.GetString(9),
+                                issued_refresh_token = reader.IsDBNull(10) ? null : reader.GetString(10)
+                            };
                         }
-                        conn.Close();
                     }
-                }
-                catch
-                {
-
+                    conn.Close();
                 }
             }
 
@@ -303,70 +302,57 @@ namespace Valraria.Authentication
         {
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection conn = new SqlConnection(m_ConnectionString))
                 {
-                    using (SqlConnection conn = new SqlConnection(m_ConnectionString))
+                    conn.Open();
+
+                    SqlCommand cmd = conn.CreateCommand();
+                    cmd.CommandText = "INSERT INTO " + m_SQLTableName + " (code, client_id, scope, code_expiry, code_challenge, code_challenge_method, [UserId], [Database], [Server]) VALUES (@CODE, @CLIENTID, @SCOPE, @CODEEXPIRY, @CODE_CHALLENGE, @CODE_CHALLENGE_METHOD, @USERID, @DATABASE, @SERVER)";
+                    cmd.Parameters.Add(new SqlParameter("@CODE", info.code));
+                    cmd.Parameters.Add(new SqlParameter("@CLIENTID", info.client_id));
+                    cmd.Parameters.Add(new SqlParameter("@SCOPE", (int)info.scopeFlags));
+                    cmd.Parameters.Add(new SqlParameter("@CODEEXPIRY", info.code_expiry));
+                    // The method is stored only together with a challenge; without a
+                    // challenge, both are stored as null.
+                    if (info.code_challenge == null)
                     {
-                        conn.Open();
-
-                        SqlCommand cmd = conn.CreateCommand();
-                        cmd.CommandText = "INSERT INTO " + m_SQLTableName + " (code, client_id, scope, code_expiry, code_challenge, code_challenge_method, [UserId], [Database], [Server]) VALUES (@CODE, @CLIENTID, @SCOPE, @CODEEXPIRY, @CODE_CHALLENGE, @CODE_CHALLENGE_METHOD, @USERID, @DATABASE, @SERVER)";
-                        cmd.Parameters.Add(new SqlParameter("@CODE", info.code));
-                        cmd.Parameters.Add(new SqlParameter("@CLIENTID", info.client_id));
-                        cmd.Parameters.Add(new SqlParameter("@SCOPE", (int)info.scopeFlags));
-                        cmd.Parameters.Add(new SqlParameter("@CODEEXPIRY", info.code_expiry));
-                        // The method is stored only together with a challenge; without a
-                        // challenge, both are stored as null.
-                        if (info.code_challenge == null)
-                        {
-                            cmd.Parameters.Add(new SqlParameter("@CODE_CHALLENGE", DBNull.Value));
-                            cmd.Parameters.Add(new SqlParameter("@CODE_CHALLENGE_METHOD", DBNull.Value));
-                        }
-                        else
-                        {
-                            cmd.Parameters.Add(new SqlParameter("@CODE_CHALLENGE", info.code_challenge));
-                            cmd.Parameters.Add(new SqlParameter("@CODE_CHALLENGE_METHOD", info.code_challenge_method));
-                        }
-                        cmd.Parameters.Add(new SqlParameter("@USERID", info.UserId));
-                        cmd.Parameters.Add(new SqlParameter("@DATABASE", info.Database));
-                        cmd.Parameters.Add(new SqlParameter("@SERVER", info.Server));
-
-                        cmd.ExecuteNonQuery();
-
-                        conn.Close();
+                        cmd.Parameters.Add(new SqlParameter("@CODE_CHALLENGE", DBNull.Value));
+                        cmd.Parameters.Add(new SqlParameter("@CODE_CHALLENGE_METHOD", DBNull.Value));
                     }
-                }
-                catch (Exception ex)
-                {
-                    String s = ex.Message;
+                    else
+                    {
+                        cmd.Parameters.Add(new SqlParameter("@CODE_CHALLENGE", info.code_challenge));
+                        cmd.Parameters.Add(new SqlParameter("@CODE_CHALLENGE_METHOD", info.code_challenge_method));
+                    }
+                    cmd.Parameters.Add(new SqlParameter("@USERID", info.UserId));
+                    cmd.Parameters.Add(new SqlParameter("@DATABASE", info.Database));
+                    cmd.Parameters.Add(new SqlParameter("@SERVER", info.Server));
+
+                    cmd.ExecuteNonQuery();
+
+                    conn.Close();
                 }
             }
         }
 
-        private void UpdateCodeSQL(OAuthCodeInfo info)
+        private bool UpdateCodeSQL(OAuthCodeInfo info)
         {
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection conn = new SqlConnection(m_ConnectionString))
                 {
-                    using (SqlConnection conn = new SqlConnection(m_ConnectionString))
-                    {
-                        conn.Open();
+                    conn.Open();
 
-                        SqlCommand cmd = conn.CreateCommand();
-                        cmd.CommandText = "UPDATE " + m_SQLTableName + " SET issued_token=@ISSUEDTOKEN, issued_refresh_token=@ISSUEDREFRESHTOKEN WHERE code=@CODE";
-                        cmd.Parameters.Add(new SqlParameter("@CODE", info.code));
-                        cmd.Parameters.Add(new SqlParameter("@ISSUEDTOKEN", info.issued_token == null ? (object)DBNull.Value : info.issued_token));
-                        cmd.Parameters.Add(new SqlParameter("@ISSUEDREFRESHTOKEN", info.issued_refresh_token == null ? (object)DBNull.Value : info.issued_refresh_token));
+                    SqlCommand cmd = conn.CreateCommand();
+                    cmd.CommandText = "UPDATE " + m_SQLTableName + " SET issued_token=@ISSUEDTOKEN, issued_refresh_token=@ISSUEDREFRESHTOKEN WHERE code=@CODE AND issued_token IS NULL";
+                    cmd.Parameters.Add(new SqlParameter("@CODE", info.code));
+                    cmd.Parameters.Add(new SqlParameter("@ISSUEDTOKEN", info.issued_token == null ? (object)DBNull.Value : info.issued_token));
+                    cmd.Parameters.Add(new SqlParameter("@ISSUEDREFRESHTOKEN", info.issued_refresh_token == null ? (object)DBNull.Value : info.issued_refresh_token));
 
-                        cmd.ExecuteNonQuery();
+                    bool claimed = cmd.ExecuteNonQuery() == 1;
 
-                        conn.Close();
-                    }
-                }
-                catch (Exception ex)
-                {
-                    String s = ex.Message;
+                    conn.Close();
+                    return claimed;
                 }
             }
         }
@@ -375,24 +361,17 @@ namespace Valraria.Authentication
         {
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection conn = new SqlConnection(m_ConnectionString))
                 {
-                    using (SqlConnection conn = new SqlConnection(m_ConnectionString))
-                    {
-                        conn.Open();
+                    conn.Open();
 
-                        SqlCommand cmd = conn.CreateCommand();
-                        cmd.CommandText = "DELETE FROM " + m_SQLTableName + " WHERE code=@CODE";
-                        cmd.Parameters.Add(new SqlParameter("@CODE", code));
+                    SqlCommand cmd = conn.CreateCommand();
+                    cmd.CommandText = "DELETE FROM " + m_SQLTableName + " WHERE code=@CODE";
+                    cmd.Parameters.Add(new SqlParameter("@CODE", code));
 
-                        cmd.ExecuteNonQuery();
+                    cmd.ExecuteNonQuery();
 
-                        conn.Close();
-                    }
-                }
-                catch (Exception ex)
-                {
-                    String s = ex.Message;
+                    conn.Close();
                 }
             }
         }

@@ -156,8 +156,9 @@ namespace Valraria.Authentication
         /// <summary>
         /// Rotates a refresh token. On success it returns an access token and replaces the old
         /// refresh token in the same row, so the old one stops working. On any failure it returns
-        /// null and leaves new_refresh_token null. An unknown, expired or client-mismatched token
-        /// is rejected before any access token is requested.
+        /// null and leaves new_refresh_token null; a database error reaches the caller. An
+        /// unknown, expired or client-mismatched token is rejected before any access token is
+        /// requested.
         /// </summary>
         public string IssueNewAccessToken(string old_refresh_token, string client_id, out string new_refresh_token, TokenManager tokenManager)
         {
@@ -207,7 +208,14 @@ namespace Valraria.Authentication
             // UserId, Database and Server are written back, possibly as decoded from an old-format
             // loginString, while loginString and abKey are set to NULL. This turns such a row into
             // the new format at its first rotation.
-            UpdateRefreshTokenSQL(old_refresh_token, new_refresh_token, info.UserId, info.Database, info.Server, expiry);
+            // The update finds the old token only once: when another rotation replaced it first,
+            // this access token is revoked and the rotation fails.
+            if (!UpdateRefreshTokenSQL(old_refresh_token, new_refresh_token, info.UserId, info.Database, info.Server, expiry))
+            {
+                tokenManager.RevokeToken(access_token);
+                new_refresh_token = null;
+                return null;
+            }
             return access_token;
         }
 
@@ -255,31 +263,33 @@ namespace Valraria.Authentication
             {
                 try
                 {
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
-                    connection.Open();
-
-                    SqlCommand cmd = connection.CreateCommand();
-                    cmd.CommandText = "SELECT refresh_token, refresh_token_expiry, loginString, abKey, [UserId], [Database], [Server], client_id, scope, PKCE FROM " + m_SQLTableName + " WHERE refresh_token=@REFRESHTOKEN";
-                    cmd.Parameters.Add(new SqlParameter("@REFRESHTOKEN", refresh_token));
-                    SqlDataReader reader = cmd.ExecuteReader();
-                    if (reader.Read())
+                    using (SqlConnection connection = new SqlConnection(m_ConnectionString))
                     {
-                        info = new OAuthRefreshTokenInfo
+                        connection.Open();
+
+                        SqlCommand cmd = connection.CreateCommand();
+                        cmd.CommandText = "SELECT refresh_token, refresh_token_expiry, loginString, abKey, [UserId], [Database], [Server], client_id, scope, PKCE FROM " + m_SQLTableName + " WHERE refresh_token=@REFRESHTOKEN";
+                        cmd.Parameters.Add(new SqlParameter("@REFRESHTOKEN", refresh_token));
+                        SqlDataReader reader = cmd.ExecuteReader();
+                        if (reader.Read())
                         {
-                            refresh_token = reader.GetString(0),
-                            refresh_token_expiry = reader.GetDateTime(1),
-                            LoginString = reader.IsDBNull(2) ? null : reader.GetString(2),
-                            AbKey = reader.IsDBNull(3) ? null : reader.GetString(3),
-                            UserId = reader.IsDBNull(4) ? null : reader.GetString(4),
-                            Database = reader.IsDBNull(5) ? null : reader.GetString(5),
-                            Server = reader.IsDBNull(6) ? null : reader.GetString(6),
-                            client_id = reader.GetString(7),
-                            scopeFlags = (uint)reader.GetInt32(8),
-                            PKCE = !reader.IsDBNull(9) && reader.GetBoolean(9)
-                        };
+                            info = new OAuthRefreshTokenInfo
+                            {
+                                refresh_token = reader.GetString(0),
+                                refresh_token_expiry = reader.GetDateTime(1),
+                                LoginString = reader.IsDBNull(2) ? null : reader.GetString(2),
+                                AbKey = reader.IsDBNull(3) ? null : reader.GetString(3),
+                                UserId = reader.IsDBNull(4) ? null : reader.GetString(4),
+                                Database = reader.IsDBNull(5) ? null : reader.GetString(5),
+                                Server = reader.IsDBNull(6) ? null : reader.GetString(6),
+                                client_id = reader.GetString(7),
+                                scopeFlags = (uint)reader.GetInt32(8),
+                                PKCE = !reader.IsDBNull(9) && reader.GetBoolean(9)
+                            };
+                        }
+                        reader.Close();
+                        connection.Close();
                     }
-                    reader.Close();
-                    connection.Close();
 
                     // Only rows that have a loginString and null values in all three of UserId,
                     // Server and Database are decoded. If parsing leaves any of the three empty,
@@ -347,9 +357,8 @@ namespace Valraria.Authentication
         {
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection connection = new SqlConnection(m_ConnectionString))
                 {
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
                     connection.Open();
 
                     SqlCommand cmd = connection.CreateCommand();
@@ -365,20 +374,15 @@ namespace Valraria.Authentication
                     cmd.ExecuteNonQuery();
                     connection.Close();
                 }
-                catch (Exception e)
-                {
-                    string err = e.Message;
-                }
             }
         }
 
-        private void UpdateRefreshTokenSQL(string old_refresh_token, string new_refresh_token, string UserId, string Database, string Server, DateTime expiry)
+        private bool UpdateRefreshTokenSQL(string old_refresh_token, string new_refresh_token, string UserId, string Database, string Server, DateTime expiry)
         {
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection connection = new SqlConnection(m_ConnectionString))
                 {
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
                     connection.Open();
 
                     SqlCommand cmd = connection.CreateCommand();
@@ -389,12 +393,9 @@ namespace Valraria.Authentication
                     cmd.Parameters.Add(new SqlParameter("@USERID", UserId));
                     cmd.Parameters.Add(new SqlParameter("@DATABASE", Database));
                     cmd.Parameters.Add(new SqlParameter("@SERVER", Server));
-                    cmd.ExecuteNonQuery();
+                    bool updated = cmd.ExecuteNonQuery() == 1;
                     connection.Close();
-                }
-                catch (Exception e)
-                {
-                    string err = e.Message;
+                    return updated;
                 }
             }
         }
@@ -404,9 +405,8 @@ namespace Valraria.Authentication
         {
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection connection = new SqlConnection(m_ConnectionString))
                 {
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
                     connection.Open();
 
                     SqlCommand cmd = connection.CreateCommand();
@@ -414,10 +414,6 @@ namespace Valraria.Authentication
                     cmd.Parameters.Add(new SqlParameter("@REFRESHTOKEN", refresh_token));
                     cmd.ExecuteNonQuery();
                     connection.Close();
-                }
-                catch (Exception e)
-                {
-                    string err = e.Message;
                 }
             }
         }

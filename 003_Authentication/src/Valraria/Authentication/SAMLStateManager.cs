@@ -59,7 +59,7 @@ namespace Valraria.Authentication
         /// <summary>
         /// Creates a random state that is valid for STATEEXPIREMINUTES and returns it. It returns
         /// null for a null redirect or one longer than REDIRECTLENGTH. If the insert fails, the
-        /// error is swallowed and the state is still returned.
+        /// error reaches the caller.
         /// </summary>
         public string GetSAMLState(string Redirect)
         {
@@ -92,8 +92,7 @@ namespace Valraria.Authentication
         }
         /// <summary>
         /// Returns the redirect stored for a state and deletes the state, so each state can be used
-        /// once. The stored expiry is not checked here; an expired row still resolves until cleanup
-        /// removes it.
+        /// once. An expired state gives null.
         /// </summary>
         public string GetSAMLRedirect(string State)
         {
@@ -105,14 +104,17 @@ namespace Valraria.Authentication
             CleanTokens(CLEANINCCREATE);
 
             SAMLStateInfo info = GetInfoFromSQL(State);
-            if (info == null)
+            if (info == null || DateTime.UtcNow > info.state_expiry)
             {
                 return null;
             }
 
-            // The state is removed before the redirect is returned. A second call with the same
-            // state gets null.
-            RevokeState(State);
+            // The state is removed before the redirect is returned, and only the call whose delete
+            // removes it gets the redirect. A second call with the same state gets null.
+            if (!RemoveStateSQL(State))
+            {
+                return null;
+            }
 
             return info.Redirect;
         }
@@ -191,55 +193,42 @@ namespace Valraria.Authentication
         {
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection conn = new SqlConnection(m_ConnectionString))
                 {
-                    using (SqlConnection conn = new SqlConnection(m_ConnectionString))
-                    {
-                        conn.Open();
+                    conn.Open();
 
-                        SqlCommand cmd = conn.CreateCommand();
-                        // The scope column is set to the constant 2 for state rows. Cleanup
-                        // deletes by code_expiry only, so it also removes expired rows of other
-                        // client ids in this table.
-                        cmd.CommandText = "INSERT INTO " + m_SQLTableName + " (code, code_expiry, loginString, client_id, scope) VALUES (@CODE, @CODEEXPIRY, @LOGINSTRING, @SAML2CLIENTID, 2)";
-                        cmd.Parameters.Add(new SqlParameter("@CODE", info.RequestState));
-                        cmd.Parameters.Add(new SqlParameter("@CODEEXPIRY", info.state_expiry));
-                        cmd.Parameters.Add(new SqlParameter("@LOGINSTRING", info.Redirect));
-                        cmd.Parameters.Add(new SqlParameter("@SAML2CLIENTID", SAML2CLIENTID));
-                        cmd.ExecuteNonQuery();
+                    SqlCommand cmd = conn.CreateCommand();
+                    // The scope column is set to the constant 2 for state rows. Cleanup
+                    // deletes by code_expiry only, so it also removes expired rows of other
+                    // client ids in this table.
+                    cmd.CommandText = "INSERT INTO " + m_SQLTableName + " (code, code_expiry, loginString, client_id, scope) VALUES (@CODE, @CODEEXPIRY, @LOGINSTRING, @SAML2CLIENTID, 2)";
+                    cmd.Parameters.Add(new SqlParameter("@CODE", info.RequestState));
+                    cmd.Parameters.Add(new SqlParameter("@CODEEXPIRY", info.state_expiry));
+                    cmd.Parameters.Add(new SqlParameter("@LOGINSTRING", info.Redirect));
+                    cmd.Parameters.Add(new SqlParameter("@SAML2CLIENTID", SAML2CLIENTID));
+                    cmd.ExecuteNonQuery();
 
-                        conn.Close();
-                    }
-                }
-                catch (Exception ex)
-                {
-                    String s = ex.Message;
+                    conn.Close();
                 }
             }
         }
 
-        private void RemoveStateSQL(string RequestState)
+        private bool RemoveStateSQL(string RequestState)
         {
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection conn = new SqlConnection(m_ConnectionString))
                 {
-                    using (SqlConnection conn = new SqlConnection(m_ConnectionString))
-                    {
-                        conn.Open();
-                        SqlCommand cmd = conn.CreateCommand();
-                        cmd.CommandText = "DELETE FROM " + m_SQLTableName + " WHERE code=@CODE AND client_Id=@SAML2CLIENTID";
-                        cmd.Parameters.Add(new SqlParameter("@CODE", RequestState));
-                        cmd.Parameters.Add(new SqlParameter("@SAML2CLIENTID", SAML2CLIENTID));
+                    conn.Open();
+                    SqlCommand cmd = conn.CreateCommand();
+                    cmd.CommandText = "DELETE FROM " + m_SQLTableName + " WHERE code=@CODE AND client_Id=@SAML2CLIENTID";
+                    cmd.Parameters.Add(new SqlParameter("@CODE", RequestState));
+                    cmd.Parameters.Add(new SqlParameter("@SAML2CLIENTID", SAML2CLIENTID));
 
-                        cmd.ExecuteNonQuery();
+                    bool removed = cmd.ExecuteNonQuery() == 1;
 
-                        conn.Close();
-                    }
-                }
-                catch (Exception ex)
-                {
-                    String s = ex.Message;
+                    conn.Close();
+                    return removed;
                 }
             }
         }

@@ -256,29 +256,31 @@ namespace Valraria.Authentication
             {
                 try
                 {
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
-                    connection.Open();
-                    //
-                    // Setup the command
-                    // 
-                    SqlCommand command = connection.CreateCommand();
-                    command.CommandText = "SELECT [UserId], [Database], [Server], createTime, refreshTime FROM " + m_SQLTableName + " WHERE token=@TOKEN";
-                    command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@TOKEN", System.Data.SqlDbType.VarChar) { SqlValue = token });
-
-                    SqlDataReader reader = command.ExecuteReader();
-                    if (reader.Read())
+                    using (SqlConnection connection = new SqlConnection(m_ConnectionString))
                     {
-                        // AppId and VendorId are not stored in the table, so tokens read back from
-                        // SQL always carry empty strings for them.
-                        string AppId = "";
-                        string VendorId = "";
-                        Info = new TokenInfo(reader.GetString(0), reader.GetString(1), reader.GetString(2), AppId, VendorId);
-                        Info.CreateDate = reader.GetDateTime(3);
-                        Info.RefreshDate = reader.GetDateTime(4);
-                    }
+                        connection.Open();
+                        //
+                        // Setup the command
+                        // 
+                        SqlCommand command = connection.CreateCommand();
+                        command.CommandText = "SELECT [UserId], [Database], [Server], createTime, refreshTime FROM " + m_SQLTableName + " WHERE token=@TOKEN";
+                        command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@TOKEN", System.Data.SqlDbType.VarChar) { SqlValue = token });
 
-                    reader.Close();
-                    connection.Close();
+                        SqlDataReader reader = command.ExecuteReader();
+                        if (reader.Read())
+                        {
+                            // AppId and VendorId are not stored in the table, so tokens read back from
+                            // SQL always carry empty strings for them.
+                            string AppId = "";
+                            string VendorId = "";
+                            Info = new TokenInfo(reader.GetString(0), reader.GetString(1), reader.GetString(2), AppId, VendorId);
+                            Info.CreateDate = reader.GetDateTime(3);
+                            Info.RefreshDate = reader.GetDateTime(4);
+                        }
+
+                        reader.Close();
+                        connection.Close();
+                    }
                 }
                 catch
                 {
@@ -297,15 +299,16 @@ namespace Valraria.Authentication
             {
                 try
                 {
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
-                    connection.Open();
-                    //
-                    // Setup the command
-                    // 
-                    SqlCommand command = connection.CreateCommand();
-                    // A single batch updates the refresh time of an existing token or inserts a
-                    // new row; either branch affects exactly one row.
-                    command.CommandText = "IF EXISTS (SELECT token FROM " + m_SQLTableName + " WHERE token=@TOKEN)\n" +
+                    using (SqlConnection connection = new SqlConnection(m_ConnectionString))
+                    {
+                        connection.Open();
+                        //
+                        // Setup the command
+                        // 
+                        SqlCommand command = connection.CreateCommand();
+                        // A single batch updates the refresh time of an existing token or inserts a
+                        // new row; either branch affects exactly one row.
+                        command.CommandText = "IF EXISTS (SELECT token FROM " + m_SQLTableName + " WHERE token=@TOKEN)\n" +
 "BEGIN\n" +
 "UPDATE " + m_SQLTableName + " SET refreshTime=@REFRESHTIME WHERE token=@TOKEN\n" +
 "END\n" +
@@ -314,22 +317,23 @@ namespace Valraria.Authentication
 "INSERT INTO " + m_SQLTableName + " (token, [UserId], [Database], [Server], createTime, refreshTime) VALUES (@TOKEN, @USERID, @DATABASE, @SERVER, @CREATETIME, @REFRESHTIME)\n" +
 "END";
 
-                    command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@TOKEN", System.Data.SqlDbType.VarChar) { SqlValue = token });
-                    command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@USERID", System.Data.SqlDbType.VarChar) { SqlValue = info.UserId });
-                    command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@DATABASE", System.Data.SqlDbType.VarChar) { SqlValue = info.Database });
-                    command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@SERVER", System.Data.SqlDbType.VarChar) { SqlValue = info.Server });
+                        command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@TOKEN", System.Data.SqlDbType.VarChar) { SqlValue = token });
+                        command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@USERID", System.Data.SqlDbType.VarChar) { SqlValue = info.UserId });
+                        command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@DATABASE", System.Data.SqlDbType.VarChar) { SqlValue = info.Database });
+                        command.Parameters.Add(new System.Data.SqlClient.SqlParameter("@SERVER", System.Data.SqlDbType.VarChar) { SqlValue = info.Server });
 
-                    command.Parameters.Add(new SqlParameter("@CREATETIME", info.CreateDate));
-                    command.Parameters.Add(new SqlParameter("@REFRESHTIME", info.RefreshDate));
+                        command.Parameters.Add(new SqlParameter("@CREATETIME", info.CreateDate));
+                        command.Parameters.Add(new SqlParameter("@REFRESHTIME", info.RefreshDate));
 
-                    // Any row count other than 1, like every other failure here, surfaces to the
-                    // caller as TokenInsertException.
-                    if (command.ExecuteNonQuery() != 1)
-                    {
-                        throw (new Exception());
+                        // Any row count other than 1, like every other failure here, surfaces to the
+                        // caller as TokenInsertException.
+                        if (command.ExecuteNonQuery() != 1)
+                        {
+                            throw (new Exception());
+                        }
+
+                        connection.Close();
                     }
-
-                    connection.Close();
                 }
                 catch (Exception)
                 {
@@ -348,9 +352,8 @@ namespace Valraria.Authentication
         {
             lock (m_ConnectionString)
             {
-                try
+                using (SqlConnection connection = new SqlConnection(m_ConnectionString))
                 {
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
                     connection.Open();
                     //
                     // Setup the command
@@ -362,10 +365,6 @@ namespace Valraria.Authentication
                     command.ExecuteNonQuery();
                     connection.Close();
                 }
-                catch (Exception ex)
-                {
-                    String dummy = ex.Message;
-                }
             }
         }
 
@@ -376,13 +375,12 @@ namespace Valraria.Authentication
         {
             lock(m_ConnectionString)
             {
-                try
+                // A row is purged when it is older than the create limit or idle longer than
+                // the refresh limit, whichever happens first.
+                DateTime MinCreate = DateTime.UtcNow.AddDays(-TokenInfo.CREATEEXPREDAYS);
+                DateTime MinRefresh = DateTime.UtcNow.AddMinutes(-TokenInfo.REFRESHEXPIREMINUTES);
+                using (SqlConnection connection = new SqlConnection(m_ConnectionString))
                 {
-                    // A row is purged when it is older than the create limit or idle longer than
-                    // the refresh limit, whichever happens first.
-                    DateTime MinCreate = DateTime.UtcNow.AddDays(-TokenInfo.CREATEEXPREDAYS);
-                    DateTime MinRefresh = DateTime.UtcNow.AddMinutes(-TokenInfo.REFRESHEXPIREMINUTES);
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
                     connection.Open();
                     //
                     // Setup the command
@@ -395,10 +393,6 @@ namespace Valraria.Authentication
                     command.ExecuteNonQuery();
 
                     connection.Close();
-                }
-                catch (Exception ex)
-                {
-                    String dummy = ex.Message;
                 }
             }
         }

@@ -150,7 +150,7 @@ WHERE [Database] = @DATABASE";
             bool bChangeSuccess = false;
 
             bool oldflagMustChangePassword = false;
-            if (CheckHashSalt(conn, UserId, Database, Server, OldPassword, ref oldflagMustChangePassword))
+            if (!String.IsNullOrEmpty(NewPassword) && CheckHashSalt(conn, UserId, Database, Server, OldPassword, ref oldflagMustChangePassword))
             {
                 if (DeprovisionUser(conn, UserId, Database, Server))
                 {
@@ -165,7 +165,7 @@ WHERE [Database] = @DATABASE";
         {
             bool bChangeSuccess = false;
 
-            if (UserExists(conn, UserId, Database, Server))
+            if (!String.IsNullOrEmpty(NewPassword) && UserExists(conn, UserId, Database, Server))
             {
                 DeprovisionUser(conn, UserId, Database, Server);
             }
@@ -297,8 +297,10 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
         {
             byte[] salt = new byte[length];
 
-            RNGCryptoServiceProvider provider = new RNGCryptoServiceProvider();
-            provider.GetBytes(salt);
+            using(RNGCryptoServiceProvider provider = new RNGCryptoServiceProvider())
+            {
+                provider.GetBytes(salt);
+            }
 
             return salt;
         }
@@ -558,25 +560,27 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
 
                 try
                 {
-                    SqlConnection myConnection = new SqlConnection(localConnectionString);
-                    myConnection.Open();
+                    using(SqlConnection myConnection = new SqlConnection(localConnectionString))
+                    {
+                        myConnection.Open();
 
-                    SqlCommand cmd     = myConnection.CreateCommand();
-                    cmd.CommandText    = "IF not exists (select * from sysobjects where id = object_id(N'dbo.Login_Failures_Tbl') and OBJECTPROPERTY(id, N'IsUserTable') = 1)\r\nBEGIN\r\n";
-                    cmd.CommandText += "CREATE TABLE dbo.Login_Failures_Tbl(\r\n";
-                    cmd.CommandText += "       -- identity fields\r\n";
-                    cmd.CommandText += "       [Record_Id]                int                               IDENTITY(1,1) NOT NULL,\r\n";
-                    cmd.CommandText += "       -- data\r\n";
-                    cmd.CommandText += "       [Create_Date]        datetime                   NOT NULL DEFAULT(getdate()),\r\n";
-                    cmd.CommandText += "       [Application]        varchar(128)         NOT NULL DEFAULT(app_name()),\r\n";
-                    cmd.CommandText += "       [Database]                 varchar(128)         NOT NULL,\r\n";
-                    cmd.CommandText += "       [User_Id]                  varchar(12)                NOT NULL\r\n";
-                    cmd.CommandText += ") ON [PRIMARY]\r\n\r\n";
-                    cmd.CommandText += "CREATE CLUSTERED INDEX Login_Failures_Tbl_Key_1 ON dbo.Login_Failures_Tbl( [Database] ASC, [User_Id] ASC )\r\nEND";
-                    cmd.ExecuteNonQuery();
+                        SqlCommand cmd     = myConnection.CreateCommand();
+                        cmd.CommandText    = "IF not exists (select * from sysobjects where id = object_id(N'dbo.Login_Failures_Tbl') and OBJECTPROPERTY(id, N'IsUserTable') = 1)\r\nBEGIN\r\n";
+                        cmd.CommandText += "CREATE TABLE dbo.Login_Failures_Tbl(\r\n";
+                        cmd.CommandText += "       -- identity fields\r\n";
+                        cmd.CommandText += "       [Record_Id]                int                               IDENTITY(1,1) NOT NULL,\r\n";
+                        cmd.CommandText += "       -- data\r\n";
+                        cmd.CommandText += "       [Create_Date]        datetime                   NOT NULL DEFAULT(getdate()),\r\n";
+                        cmd.CommandText += "       [Application]        varchar(128)         NOT NULL DEFAULT(app_name()),\r\n";
+                        cmd.CommandText += "       [Database]                 varchar(128)         NOT NULL,\r\n";
+                        cmd.CommandText += "       [User_Id]                  varchar(12)                NOT NULL\r\n";
+                        cmd.CommandText += ") ON [PRIMARY]\r\n\r\n";
+                        cmd.CommandText += "CREATE CLUSTERED INDEX Login_Failures_Tbl_Key_1 ON dbo.Login_Failures_Tbl( [Database] ASC, [User_Id] ASC )\r\nEND";
+                        cmd.ExecuteNonQuery();
 
-                    // Close the connection
-                    myConnection.Close();
+                        // Close the connection
+                        myConnection.Close();
+                    }
                 }
                 catch(Exception e)
                 {
@@ -593,22 +597,24 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
 
             try
             {
-                SqlConnection myConnection = new SqlConnection(localConnectionString);
-                myConnection.Open();
+                using(SqlConnection myConnection = new SqlConnection(localConnectionString))
+                {
+                    myConnection.Open();
 
-                string cmdText = "INSERT INTO dbo.Login_Failures_Tbl ([Database], [User_Id], [Application], [Create_Date]) VALUES(@param1,@param2,@param3,@param4)";
-                SqlCommand cmd = new SqlCommand(cmdText, myConnection);
+                    string cmdText = "INSERT INTO dbo.Login_Failures_Tbl ([Database], [User_Id], [Application], [Create_Date]) VALUES(@param1,@param2,@param3,@param4)";
+                    SqlCommand cmd = new SqlCommand(cmdText, myConnection);
 
-                cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
-                cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12 ).Value = m_UserID.ToUpper();
-                cmd.Parameters.Add("@param3", SqlDbType.VarChar, 128).Value = AppName;
-                cmd.Parameters.Add("@param4", SqlDbType.DateTime).Value     = DateTime.UtcNow;
+                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
+                    cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12 ).Value = m_UserID.ToUpper();
+                    cmd.Parameters.Add("@param3", SqlDbType.VarChar, 128).Value = AppName;
+                    cmd.Parameters.Add("@param4", SqlDbType.DateTime).Value     = DateTime.UtcNow;
 
-                cmd.CommandType = CommandType.Text;
-                cmd.ExecuteNonQuery();
+                    cmd.CommandType = CommandType.Text;
+                    cmd.ExecuteNonQuery();
 
-                // Close the connection
-                myConnection.Close();
+                    // Close the connection
+                    myConnection.Close();
+                }
             }
             catch(Exception e)
             {
@@ -623,17 +629,19 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
 
             try
             {
-                SqlConnection myConnection = new SqlConnection(localConnectionString);
-                myConnection.Open();
+                using(SqlConnection myConnection = new SqlConnection(localConnectionString))
+                {
+                    myConnection.Open();
 
-                SqlCommand cmd  = myConnection.CreateCommand();
-                cmd.CommandText = "DELETE FROM dbo.Login_Failures_Tbl WHERE [Database] = @param1 AND [User_Id] = @param2";
-                cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
-                cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12).Value  = m_UserID.ToUpper();
-                cmd.ExecuteNonQuery();
+                    SqlCommand cmd  = myConnection.CreateCommand();
+                    cmd.CommandText = "DELETE FROM dbo.Login_Failures_Tbl WHERE [Database] = @param1 AND [User_Id] = @param2";
+                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
+                    cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12).Value  = m_UserID.ToUpper();
+                    cmd.ExecuteNonQuery();
 
-                // Close the connection
-                myConnection.Close();
+                    // Close the connection
+                    myConnection.Close();
+                }
             }
             catch (Exception e)
             {
@@ -649,27 +657,29 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
             FailureUserInfo failureUserInfo = null;
             try
             {
-                SqlConnection myConnection = new SqlConnection(localConnectionString);
-                myConnection.Open();
-
-                SqlCommand cmd = myConnection.CreateCommand();
-                cmd.CommandText = "SELECT COUNT(Record_Id) as Failures, MAX(Create_Date) as LastFailedLogin\r\nFROM\r\n       dbo.Login_Failures_Tbl\r\nWHERE\r\n       [Database] = @param1 AND [User_Id] = @param2\r\nGROUP BY\r\n       [Database], [User_Id]";
-                cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
-                cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12).Value = m_UserID.ToUpper();
-                SqlDataReader sqlReader = cmd.ExecuteReader();
-
-                if (sqlReader.Read())
+                using(SqlConnection myConnection = new SqlConnection(localConnectionString))
                 {
-                    int failureNum = sqlReader.GetInt32(0);
-                    DateTime failureDateTime = sqlReader.GetDateTime(1);
-                    failureDateTime = failureDateTime.ToLocalTime();
+                    myConnection.Open();
 
-                    failureUserInfo = new FailureUserInfo(m_UserID.ToUpper(), failureNum, failureDateTime);
+                    SqlCommand cmd = myConnection.CreateCommand();
+                    cmd.CommandText = "SELECT COUNT(Record_Id) as Failures, MAX(Create_Date) as LastFailedLogin\r\nFROM\r\n       dbo.Login_Failures_Tbl\r\nWHERE\r\n       [Database] = @param1 AND [User_Id] = @param2\r\nGROUP BY\r\n       [Database], [User_Id]";
+                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
+                    cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12).Value = m_UserID.ToUpper();
+                    SqlDataReader sqlReader = cmd.ExecuteReader();
+
+                    if (sqlReader.Read())
+                    {
+                        int failureNum = sqlReader.GetInt32(0);
+                        DateTime failureDateTime = sqlReader.GetDateTime(1);
+                        failureDateTime = failureDateTime.ToLocalTime();
+
+                        failureUserInfo = new FailureUserInfo(m_UserID.ToUpper(), failureNum, failureDateTime);
+                    }
+                    sqlReader.Close();
+
+                    // Close the connection
+                    myConnection.Close();
                 }
-                sqlReader.Close();
-
-                // Close the connection
-                myConnection.Close();
             }
             catch (Exception e)
             {
@@ -688,28 +698,30 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
             List<FailureUserInfo> failureUserInfos = new List<FailureUserInfo>();
             try
             {
-                SqlConnection myConnection = new SqlConnection(localConnectionString);
-                myConnection.Open();
-
-                SqlCommand cmd = myConnection.CreateCommand();
-                cmd.CommandText = "SELECT COUNT(Record_Id) as Failures, [User_Id], MAX(Create_Date) as LastFailedLogin\r\nFROM\r\n       dbo.Login_Failures_Tbl\r\nWHERE\r\n       [Database] = @param1\r\nGROUP BY\r\n       [Database], [User_Id]";
-                cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
-                SqlDataReader sqlReader = cmd.ExecuteReader();
-
-                while (sqlReader.Read())
+                using(SqlConnection myConnection = new SqlConnection(localConnectionString))
                 {
-                    int failureNum = sqlReader.GetInt32(0);
-                    string userID = sqlReader.GetString(1);
-                    DateTime failureDateTime = sqlReader.GetDateTime(2);
-                    failureDateTime = failureDateTime.ToLocalTime();
+                    myConnection.Open();
 
-                    failureUserInfo = new FailureUserInfo(userID, failureNum, failureDateTime);
-                    failureUserInfos.Add(failureUserInfo);
+                    SqlCommand cmd = myConnection.CreateCommand();
+                    cmd.CommandText = "SELECT COUNT(Record_Id) as Failures, [User_Id], MAX(Create_Date) as LastFailedLogin\r\nFROM\r\n       dbo.Login_Failures_Tbl\r\nWHERE\r\n       [Database] = @param1\r\nGROUP BY\r\n       [Database], [User_Id]";
+                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
+                    SqlDataReader sqlReader = cmd.ExecuteReader();
+
+                    while (sqlReader.Read())
+                    {
+                        int failureNum = sqlReader.GetInt32(0);
+                        string userID = sqlReader.GetString(1);
+                        DateTime failureDateTime = sqlReader.GetDateTime(2);
+                        failureDateTime = failureDateTime.ToLocalTime();
+
+                        failureUserInfo = new FailureUserInfo(userID, failureNum, failureDateTime);
+                        failureUserInfos.Add(failureUserInfo);
+                    }
+                    sqlReader.Close();
+
+                    // Close the connection
+                    myConnection.Close();
                 }
-                sqlReader.Close();
-
-                // Close the connection
-                myConnection.Close();
             }
             catch (Exception e)
             {

@@ -159,14 +159,14 @@ namespace Valraria.Authentication.Token
 
         private bool GetFromCache(string m_token, out ValrariaIdentity identity)
         {
-            // Lazy creation is not locked, so two first callers can each create a dictionary and
-            // one instance is lost.
+            // Lazy creation sets the dictionary only while it is still null, so two first callers
+            // share one instance.
             if (cachedTokens == null)
             {
                 //
                 // First time in the code here is where app initializes cache
                 //
-                cachedTokens = new Dictionary<string, TokenState>();
+                System.Threading.Interlocked.CompareExchange(ref cachedTokens, new Dictionary<string, TokenState>(), null);
             }
             //
             // Get data from cache
