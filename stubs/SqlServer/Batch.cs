@@ -1,7 +1,7 @@
 // Stands in for SQL Server (stubs/SqlServer): runs a T-SQL batch on MariaDB. Only the T-SQL the project sends is
 // translated: [brackets], @parameters, TOP n, dbo. / [dbo]., N'' literals, comments, IF [NOT] EXISTS (...) with
 // BEGIN ... END [ELSE ...], sysobjects / object_id / OBJECTPROPERTY(.., 'IsUserTable'), IDENTITY, getdate(),
-// app_name(), ON [PRIMARY], CREATE CLUSTERED INDEX, several statements in one command.
+// app_name(), ON [PRIMARY], CREATE CLUSTERED INDEX, BEGIN TRAN[SACTION], several statements in one command.
 using System;
 using System.Collections.Generic;
 using System.Data;
@@ -151,6 +151,12 @@ namespace SqlServerStandIn
 
         Statement ParseStatement()
         {
+            if (At("BEGIN") && pos + 1 < toks.Count && (toks[pos + 1].Is("TRAN") || toks[pos + 1].Is("TRANSACTION")))
+            {
+                // BEGIN TRAN[SACTION] is MariaDB's START TRANSACTION; COMMIT and ROLLBACK read the same in both.
+                pos += 2;
+                return new Statement { Tokens = new List<Tok> { new Tok { Kind = 'w', Text = "START" }, new Tok { Kind = 'w', Text = "TRANSACTION", Space = true } } };
+            }
             if (At("BEGIN")) { pos++; return new Statement { Then = ParseBlock(true) }; }
             if (At("IF"))
             {

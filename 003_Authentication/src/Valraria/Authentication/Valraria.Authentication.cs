@@ -150,11 +150,20 @@ WHERE [Database] = @DATABASE";
             bool bChangeSuccess = false;
 
             bool oldflagMustChangePassword = false;
-            if (!String.IsNullOrEmpty(NewPassword) && CheckHashSalt(conn, UserId, Database, Server, OldPassword, ref oldflagMustChangePassword))
+            if (CheckHashSalt(conn, UserId, Database, Server, OldPassword, ref oldflagMustChangePassword))
             {
-                if (DeprovisionUser(conn, UserId, Database, Server))
+                // The delete and the insert that replaces it are one transaction: a failed insert keeps the old identity.
+                ExecuteTransactionStatement(conn, "BEGIN TRANSACTION");
+                try
                 {
-                    bChangeSuccess = ProvisionUser(conn, UserId, Database, Server, NewPassword, flagMustChangePassword);
+                    if (DeprovisionUser(conn, UserId, Database, Server))
+                    {
+                        bChangeSuccess = ProvisionUser(conn, UserId, Database, Server, NewPassword, flagMustChangePassword);
+                    }
+                }
+                finally
+                {
+                    ExecuteTransactionStatement(conn, bChangeSuccess ? "COMMIT" : "ROLLBACK");
                 }
             }
 
@@ -165,13 +174,31 @@ WHERE [Database] = @DATABASE";
         {
             bool bChangeSuccess = false;
 
-            if (!String.IsNullOrEmpty(NewPassword) && UserExists(conn, UserId, Database, Server))
+            // The delete and the insert that replaces it are one transaction: a failed insert keeps the old identity.
+            ExecuteTransactionStatement(conn, "BEGIN TRANSACTION");
+            try
             {
-                DeprovisionUser(conn, UserId, Database, Server);
+                if (UserExists(conn, UserId, Database, Server))
+                {
+                    DeprovisionUser(conn, UserId, Database, Server);
+                }
+                bChangeSuccess = ProvisionUser(conn, UserId, Database, Server, NewPassword, flagMustChangePassword);
             }
-            bChangeSuccess = ProvisionUser(conn, UserId, Database, Server, NewPassword, flagMustChangePassword);
+            finally
+            {
+                ExecuteTransactionStatement(conn, bChangeSuccess ? "COMMIT" : "ROLLBACK");
+            }
 
             return bChangeSuccess;
+        }
+
+        private static void ExecuteTransactionStatement(SqlConnection conn, string statement)
+        {
+            using (SqlCommand cmd = conn.CreateCommand())
+            {
+                cmd.CommandText = statement;
+                cmd.ExecuteNonQuery();
+            }
         }
 
         internal static int CalculateFlags(bool flagMustChangePassword)
