@@ -328,20 +328,22 @@ namespace Valraria.Authentication
             {
                 try
                 {
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
-                    connection.Open();
-
-                    SqlCommand cmd = connection.CreateCommand();
-                    cmd.CommandText = "SELECT [AppId], [VendorId] FROM [dbo].[MaConfig_IntegrationApp] WHERE [OAuth_client_id]=@CLIENTID";
-                    cmd.Parameters.Add(new SqlParameter("@CLIENTID", client_id));
-                    SqlDataReader reader = cmd.ExecuteReader();
-                    if (reader.Read())
+                    using (SqlConnection connection = new SqlConnection(m_ConnectionString))
                     {
-                        appid = reader.GetString(0);
-                        VendorId = reader.GetString(1);
+                        connection.Open();
+
+                        SqlCommand cmd = connection.CreateCommand();
+                        cmd.CommandText = "SELECT [AppId], [VendorId] FROM [dbo].[MaConfig_IntegrationApp] WHERE [OAuth_client_id]=@CLIENTID";
+                        cmd.Parameters.Add(new SqlParameter("@CLIENTID", client_id));
+                        SqlDataReader reader = cmd.ExecuteReader();
+                        if (reader.Read())
+                        {
+                            appid = reader.GetString(0);
+                            VendorId = reader.GetString(1);
+                        }
+                        reader.Close();
+                        connection.Close();
                     }
-                    reader.Close();
-                    connection.Close();
                 }
                 catch { }
             }
@@ -426,16 +428,18 @@ namespace Valraria.Authentication
                 {
                     DateTime now = DateTime.UtcNow;
 
-                    SqlConnection connection = new SqlConnection(m_ConnectionString);
-                    connection.Open();
+                    using (SqlConnection connection = new SqlConnection(m_ConnectionString))
+                    {
+                        connection.Open();
 
-                    SqlCommand cmd = connection.CreateCommand();
-                    // The strict "<" keeps a row whose expiry equals the current instant, which
-                    // matches isExpired.
-                    cmd.CommandText = "DELETE FROM " + m_SQLTableName + " WHERE refresh_token_expiry < @LIMIT";
-                    cmd.Parameters.Add(new SqlParameter("@LIMIT", now));
-                    cmd.ExecuteNonQuery();
-                    connection.Close();
+                        SqlCommand cmd = connection.CreateCommand();
+                        // The strict "<" keeps a row whose expiry equals the current instant, which
+                        // matches isExpired.
+                        cmd.CommandText = "DELETE FROM " + m_SQLTableName + " WHERE refresh_token_expiry < @LIMIT";
+                        cmd.Parameters.Add(new SqlParameter("@LIMIT", now));
+                        cmd.ExecuteNonQuery();
+                        connection.Close();
+                    }
                 }
                 catch (Exception e)
                 {
