@@ -172,7 +172,7 @@ namespace IxneDor
 			if (tNode != null && string.Compare(tNode.Text, "Icon Bars") != 0)
 			{
 				// Go through all entity entries to see if there is any duplicate of default
-				SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEnity.GetEntities();
+				SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEntity.GetEntities();
 
 				SortedDictionary<string, EntityEntry>.Enumerator entityEnumerator;
 
@@ -412,7 +412,7 @@ namespace IxneDor
             if (tNode != null && string.Compare(tNode.Text, "Icon Bars") != 0)
             {
                 // Go through all entity entries to see if there is any duplicate of default
-                SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEnity.GetEntities();
+                SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEntity.GetEntities();
 
                 SortedDictionary<string, EntityEntry>.Enumerator entityEnumerator;
 
@@ -590,7 +590,7 @@ namespace IxneDor
                 }
 
                 // Add to the entity list
-                m_Integrator.m_oEnity.AddEntityEntry(ee);
+                m_Integrator.m_oEntity.AddEntityEntry(ee);
             }
         }
 
@@ -609,7 +609,7 @@ namespace IxneDor
                 GenerateDefaultEntityEntries();
             }
 
-            SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEnity.GetEntities();
+            SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEntity.GetEntities();
 
             SortedDictionary<string, EntityEntry>.Enumerator entityEnumerator;
 
@@ -675,7 +675,7 @@ namespace IxneDor
 
             List<CustomEntry> Entries = new List<CustomEntry>();
 
-            SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEnity.GetEntities();
+            SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEntity.GetEntities();
             SortedDictionary<string, EntityEntry>.Enumerator entityEnumerator;
             EntityEntry entityEntry;
 
@@ -742,7 +742,7 @@ namespace IxneDor
                 bool bExactMatchReplacement = !c.m_bExactMatchReplacement;
 
                 // Search all language and do replacement
-                SortedDictionary<string, object> resourceEntries = m_Integrator.m_oEnity.GetDefaultResourceEntries();
+                SortedDictionary<string, object> resourceEntries = m_Integrator.m_oEntity.GetDefaultResourceEntries();
                 SortedDictionary<string, object>.Enumerator resourceEnumerator;
                 ResourceEntry re;
 
@@ -1068,7 +1068,7 @@ namespace IxneDor
                         }
                     }
 
-                    m_Integrator.m_oEnity.SetCustomizationID(cuid);
+                    m_Integrator.m_oEntity.SetCustomizationID(cuid);
 
                     try
                     {
@@ -1084,7 +1084,7 @@ namespace IxneDor
                             m_Integrator.LoadAllDataFromXMLStream(ms, true, false);
                             // Set again after the load, so the entity list ends with the ID read
                             // from the list.
-                            m_Integrator.m_oEnity.SetCustomizationID(cuid);
+                            m_Integrator.m_oEntity.SetCustomizationID(cuid);
                         }
                     }
                     catch (Exception)
@@ -1128,7 +1128,7 @@ namespace IxneDor
             // such as CommentChanged or LastRowInfoAdded;
             bool bMofiedOrAdded = false;
 
-            SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEnity.GetEntities();
+            SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEntity.GetEntities();
 
             SortedDictionary<string, EntityEntry>.Enumerator entityEnumerator;
 

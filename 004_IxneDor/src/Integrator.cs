@@ -15,7 +15,7 @@ namespace IxneDor
     /// </summary>
     public class Integrator
     {
-        public Entity m_oEnity;
+        public Entity m_oEntity;
         // Customization XML or Excel file the current data was imported from ("" when none).
         public string m_sImportedXMLFile;
         // Owner of the messages shown while a deploy runs.
@@ -27,7 +27,7 @@ namespace IxneDor
 
         public Integrator()
         {
-            m_oEnity = new Entity();
+            m_oEntity = new Entity();
             m_sImportedXMLFile = "";
         }
 
@@ -73,7 +73,7 @@ namespace IxneDor
         /// <summary>Empties the entity; the caller loads the defaults again.</summary>
         public void Reset()
         {
-            m_oEnity.ClearEntity();
+            m_oEntity.ClearEntity();
         }
 
         /// <summary>Loads a default resource file of the desktop client (product and string elements); false when it is missing.</summary>
@@ -87,7 +87,7 @@ namespace IxneDor
                 while (xReader.Read())
                 {
                     if (xReader.NodeType == XmlNodeType.Element && xReader.Name == Properties.Resources.XML_FAT_Product)
-                        m_oEnity.LoadFatClientDefaultResourceEntriesFromXML(xReader);
+                        m_oEntity.LoadFatClientDefaultResourceEntriesFromXML(xReader);
                 }
             }
             return true;
@@ -126,7 +126,7 @@ namespace IxneDor
             while (xReader.Read())
             {
                 if (xReader.NodeType == XmlNodeType.Element && xReader.Name == Customization.XmlTag_Customization_Entities)
-                    bLoaded = m_oEnity.LoadEntityEntriesFromXML(xReader, bAsDefault, bImporting);
+                    bLoaded = m_oEntity.LoadEntityEntriesFromXML(xReader, bAsDefault, bImporting);
             }
             return bLoaded;
         }
@@ -152,7 +152,7 @@ namespace IxneDor
                             string sDefault = reader.FieldCount > 0 ? Convert.ToString(reader.GetValue(0)) : "";
                             string sCustom = reader.FieldCount > 1 ? Convert.ToString(reader.GetValue(1)) : "";
                             if (!bHeader && sDefault.Length > 0)
-                                m_oEnity.AddTempResourceEntry(sDefault, sCustom, arrayTemp);
+                                m_oEntity.AddTempResourceEntry(sDefault, sCustom, arrayTemp);
                         }
                     } while (reader.NextResult());
                 }
@@ -164,12 +164,12 @@ namespace IxneDor
             }
 
             HashSet<string> defaults = new HashSet<string>();
-            foreach (ResourceEntry re in m_oEnity.GetDefaultResourceEntries().Values)
+            foreach (ResourceEntry re in m_oEntity.GetDefaultResourceEntries().Values)
                 defaults.Add(re.m_sResourceDefaultValue);
             foreach (ResourceEntry re in arrayTemp.Values)
                 if (!defaults.Contains(re.m_sResourceDefaultValue))
-                    m_oEnity.SimpleAddResourceEntry(re.m_sResourceDefaultValue, re.m_sResourceCustomValue);
-            m_oEnity.MergeTempResourceIntoExistingResource(arrayTemp);
+                    m_oEntity.SimpleAddResourceEntry(re.m_sResourceDefaultValue, re.m_sResourceCustomValue);
+            m_oEntity.MergeTempResourceIntoExistingResource(arrayTemp);
             return true;
         }
 
@@ -245,7 +245,7 @@ namespace IxneDor
             w.WriteAttributeString("version", "2.0");
             w.WriteStartElement(Customization.XmlTag_Customization_Entities);
 
-            foreach (EntityEntry entity in m_oEnity.GetEntities().Values)
+            foreach (EntityEntry entity in m_oEntity.GetEntities().Values)
             {
                 bool bStarted = false;
                 foreach (CustomEntry ce in entity.GetStringEntries().Values)
@@ -269,7 +269,7 @@ namespace IxneDor
             }
 
             SortedDictionary<string, List<ResourceEntry>> modules = new SortedDictionary<string, List<ResourceEntry>>();
-            foreach (ResourceEntry re in m_oEnity.GetDefaultResourceEntries().Values)
+            foreach (ResourceEntry re in m_oEntity.GetDefaultResourceEntries().Values)
             {
                 if (!IsExported(re, re.m_sResourceCustomValue, bModifiedOnly))
                     continue;
@@ -326,7 +326,7 @@ namespace IxneDor
             {
                 AddressBookMaster oMaster = new AddressBookMaster();
                 oMaster.ForceUnicodeMode();
-                int cuid = m_oEnity.GetCustomizationID();
+                int cuid = m_oEntity.GetCustomizationID();
                 if (cuid < 1)
                 {
                     // The editor opens an address book's first customization, so that is the one to save to.
@@ -334,16 +334,16 @@ namespace IxneDor
                     if (cuList.Count > 0)
                         cuid = cuList[0].CustomizationId;
                 }
-                m_oEnity.SetCustomizationID(oMaster.ImportFromXMLToDb(cuid, GetCustomizationXML(false), m_sLoginString));
+                m_oEntity.SetCustomizationID(oMaster.ImportFromXMLToDb(cuid, GetCustomizationXML(false), m_sLoginString));
             }
 
             if (!bSaved)
                 return false;
-            foreach (EntityEntry entity in m_oEnity.GetEntities().Values)
+            foreach (EntityEntry entity in m_oEntity.GetEntities().Values)
                 foreach (CustomEntry ce in entity.GetStringEntries().Values)
                     if (ce.m_eStatus == CustomEntry.eStatus.Modified)
                         ce.m_eStatus = CustomEntry.eStatus.Existing;
-            foreach (ResourceEntry re in m_oEnity.GetDefaultResourceEntries().Values)
+            foreach (ResourceEntry re in m_oEntity.GetDefaultResourceEntries().Values)
                 if (re.m_eStatus == CustomEntry.eStatus.Modified)
                     re.m_eStatus = CustomEntry.eStatus.Existing;
             MessageBox.Show(m_parentForm, Properties.Resources.MSG_DEPLOY_COMPLETED);
@@ -358,8 +358,8 @@ namespace IxneDor
             AddressBookMaster oMaster = new AddressBookMaster();
             oMaster.ForceUnicodeMode();
             oMaster.DeleteCustomization(-1, m_sLoginString);
-            m_oEnity.ResetDefaultEntity();
-            m_oEnity.SetCustomizationID(-1);
+            m_oEntity.ResetDefaultEntity();
+            m_oEntity.SetCustomizationID(-1);
             parent.RefreshCurrentEntityDisplay();
             return true;
         }

@@ -142,7 +142,7 @@ namespace IxneDor.Tests
 
         CustomEntry Resource(string sKey)
         {
-            return (CustomEntry)Integrator.m_oEnity.GetDefaultResourceEntries()[sKey];
+            return (CustomEntry)Integrator.m_oEntity.GetDefaultResourceEntries()[sKey];
         }
 
         static string LoginString()
@@ -285,7 +285,7 @@ namespace IxneDor.Tests
             Assert.False(Integrator.IsLogin());
 
             Run("toolStripMenuItem1_Click", "ImportDlg", PickFile(WriteFile("bad.xls", "not a workbook")), MessageBoxForm, Answer(DialogResult.OK));
-            Assert.False(Integrator.m_oEnity.GetResourceTypes().ContainsKey("Imported from EXCEL"));
+            Assert.False(Integrator.m_oEntity.GetResourceTypes().ContainsKey("Imported from EXCEL"));
             Assert.Equal(3, m_messages.Count);
         }
     }

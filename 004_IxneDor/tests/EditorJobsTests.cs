@@ -92,12 +92,12 @@ namespace IxneDor.Tests
 
         CustomEntry Term(string sEntity, string sDefault)
         {
-            return Integrator.m_oEnity.GetEntities()[sEntity].GetStringEntries()[sDefault];
+            return Integrator.m_oEntity.GetEntities()[sEntity].GetStringEntries()[sDefault];
         }
 
         CustomEntry Resource(string sKey)
         {
-            return (CustomEntry)Integrator.m_oEnity.GetDefaultResourceEntries()[sKey];
+            return (CustomEntry)Integrator.m_oEntity.GetDefaultResourceEntries()[sKey];
         }
 
         void Apply()
@@ -119,7 +119,7 @@ namespace IxneDor.Tests
             // The default resource files beside the program were loaded: desktop, web and mobile clients.
             Assert.Equal("New Opportunity", Resource("Opportunity Window300New Opportunity").m_sResourceDefaultValue);
             Assert.Equal(CustomEntry.eStatus.Default, Resource("Web ClientW100Companies").m_eStatus);
-            Assert.Contains("Mobile Smartphone", Integrator.m_oEnity.GetResourceTypes().Keys);
+            Assert.Contains("Mobile Smartphone", Integrator.m_oEntity.GetResourceTypes().Keys);
         }
 
         [Fact]
@@ -149,7 +149,7 @@ namespace IxneDor.Tests
             Assert.Equal(new[] { String.Format(Texts.GetString("MSG_ERROR_DUPLICATE_ENTITY_ENTRY"), "Calendar", "Activities") }, m_messages);
             Assert.DoesNotContain("calendar", Column(0));
             // The refused term is not kept; its row takes the next default typed into it.
-            Assert.False(Integrator.m_oEnity.GetEntities()["Sales"].GetStringEntries().ContainsKey("calendar"));
+            Assert.False(Integrator.m_oEntity.GetEntities()["Sales"].GetStringEntries().ContainsKey("calendar"));
             Type(Row("").Index, 0, "Forecast");
             LeaveRow();
             Assert.Equal(CustomEntry.eStatus.Modified, Term("Sales", "Forecast").m_eStatus);
@@ -265,14 +265,14 @@ namespace IxneDor.Tests
             {
                 Integrator integrator = new Integrator();
                 integrator.LoadDefaultFatResourcesFromXMLFile(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "MxWinRes.XML"));
-                Assert.Equal(CustomEntry.eStatus.Default, ((CustomEntry)integrator.m_oEnity.GetDefaultResourceEntries()["Contact Window202Company"]).m_eStatus);
+                Assert.Equal(CustomEntry.eStatus.Default, ((CustomEntry)integrator.m_oEntity.GetDefaultResourceEntries()["Contact Window202Company"]).m_eStatus);
 
                 MemoryStream ms = new MemoryStream(Encoding.UTF8.GetBytes(Sample));
                 ms.Position = ms.Length;   // as the address book path hands it over: written, not rewound
                 Assert.True(integrator.LoadAllDataFromXMLStream(ms, flags[0], flags[1]));
 
-                CustomEntry resource = (CustomEntry)integrator.m_oEnity.GetDefaultResourceEntries()["Contact Window202Company"];
-                CustomEntry term = integrator.m_oEnity.GetEntities()["Sales"].GetStringEntries()["Opportunity"];
+                CustomEntry resource = (CustomEntry)integrator.m_oEntity.GetDefaultResourceEntries()["Contact Window202Company"];
+                CustomEntry term = integrator.m_oEntity.GetEntities()["Sales"].GetStringEntries()["Opportunity"];
                 CustomEntry.eStatus expected = flags[0] ? CustomEntry.eStatus.Default
                     : flags[1] ? CustomEntry.eStatus.Modified : CustomEntry.eStatus.Existing;
                 Assert.Equal(expected, resource.m_eStatus);

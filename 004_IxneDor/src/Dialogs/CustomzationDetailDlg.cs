@@ -23,8 +23,8 @@ namespace IxneDor.Dialogs
             m_Integrator = integrator;
             m_bDeployReady = deployReady;
 
-            AddGroup("Module Types", m_Integrator.m_oEnity.GetResourceTypes());
-            AddGroup("Categories", m_Integrator.m_oEnity.GetResourceCategories());
+            AddGroup("Module Types", m_Integrator.m_oEntity.GetResourceTypes());
+            AddGroup("Categories", m_Integrator.m_oEntity.GetResourceCategories());
             treeViewResources.ExpandAll();
         }
 
@@ -74,9 +74,9 @@ namespace IxneDor.Dialogs
         private void buttonSearch_Click(object sender, EventArgs e)
         {
             string sText = textBoxSearch.Text;
-            SortedDictionary<string, object> found = m_Integrator.m_oEnity.GetSearchResultStrings();
+            SortedDictionary<string, object> found = m_Integrator.m_oEntity.GetSearchResultStrings();
             found.Clear();
-            foreach (KeyValuePair<string, object> pair in m_Integrator.m_oEnity.GetDefaultResourceEntries())
+            foreach (KeyValuePair<string, object> pair in m_Integrator.m_oEntity.GetDefaultResourceEntries())
             {
                 CustomEntry entry = (CustomEntry)pair.Value;
                 if (Contains(entry.m_sResourceDefaultValue, sText) || Contains(entry.m_sResourceCustomValue, sText))
