@@ -23,17 +23,17 @@ namespace IxneDor
         /// Module type name mapped to a SortedDictionary of the resource entries loaded for that
         /// type, keyed the same way as the master entry list.
         /// </summary>
-        private SortedDictionary<string, object> m_arrayReourceTypes;
+        private SortedDictionary<string, object> m_arrayResourceTypes;
         /// <summary>
         /// Resource category name mapped to a SortedDictionary of the entries in that category; it
         /// shares the ResourceEntry instances of the master list.
         /// </summary>
-        private SortedDictionary<string, object> m_arrayReourceCategories;
+        private SortedDictionary<string, object> m_arrayResourceCategories;
         /// <summary>
         /// Master list of ResourceEntry objects; the loaders build each key by joining the type or
         /// module name, the resource ID and the default value.
         /// </summary>
-        private SortedDictionary<string, object> m_arrayReourceEntries;
+        private SortedDictionary<string, object> m_arrayResourceEntries;
         private SortedDictionary<string, object> m_arraySearchListEntries;
         private int m_iCustomizationID;
 
@@ -46,7 +46,7 @@ namespace IxneDor
             m_iCustomizationID = iID;
             // The walk stops at the first null value, relying on Current.Value being null once the
             // enumerator has passed the last pair; a null stored value would end it early.
-            SortedDictionary<string, object>.Enumerator enu = m_arrayReourceEntries.GetEnumerator();
+            SortedDictionary<string, object>.Enumerator enu = m_arrayResourceEntries.GetEnumerator();
             if (enu.MoveNext())
             {
                 ResourceEntry rstring = (ResourceEntry)enu.Current.Value;
@@ -83,9 +83,9 @@ namespace IxneDor
         public Entity()
         {
             m_arrayEntityCategories = new SortedDictionary<string, EntityEntry>();
-            m_arrayReourceTypes = new SortedDictionary<string, object>();
-            m_arrayReourceCategories = new SortedDictionary<string, object>();
-            m_arrayReourceEntries = new SortedDictionary<string, object>();
+            m_arrayResourceTypes = new SortedDictionary<string, object>();
+            m_arrayResourceCategories = new SortedDictionary<string, object>();
+            m_arrayResourceEntries = new SortedDictionary<string, object>();
             m_arraySearchListEntries = new SortedDictionary<string, object>();
             // A value of -1 marks a customization that has no ID yet; entries created before
             // SetCustomizationID carry this value.
@@ -98,9 +98,9 @@ namespace IxneDor
         public void ClearEntity()
         {
             m_arrayEntityCategories.Clear();
-            m_arrayReourceTypes.Clear();
-            m_arrayReourceCategories.Clear();
-            m_arrayReourceEntries.Clear();
+            m_arrayResourceTypes.Clear();
+            m_arrayResourceCategories.Clear();
+            m_arrayResourceEntries.Clear();
             m_arraySearchListEntries.Clear();
         }
 
@@ -123,7 +123,7 @@ namespace IxneDor
             }
 
             // Resource entries have no comment to clear here, unlike the category entries above.
-            SortedDictionary<string, object>.Enumerator enu = m_arrayReourceEntries.GetEnumerator();
+            SortedDictionary<string, object>.Enumerator enu = m_arrayResourceEntries.GetEnumerator();
             if (enu.MoveNext() == true)
             {
                 ResourceEntry rstring = (ResourceEntry)enu.Current.Value;
@@ -213,9 +213,9 @@ namespace IxneDor
                                                             sName = sType + rString.m_sResourceID + rString.m_sResourceDefaultValue;
                                                             //Resource string with same ID and same default value will be the same resource string.
                                                             //The preveus one will be overwritten by the later one as our assumption
-                                                            if (m_arrayReourceEntries.ContainsKey(sName))
+                                                            if (m_arrayResourceEntries.ContainsKey(sName))
                                                             {
-                                                                m_arrayReourceEntries.Remove(sName);
+                                                                m_arrayResourceEntries.Remove(sName);
                                                             }
                                                             //Make all inner strings of a file module as of that module default, even it is a custom string
                                                             if (bAsDefault)
@@ -238,16 +238,16 @@ namespace IxneDor
                                                             // take the entity's type attribute.
                                                             rString.m_sModuleName = sType;
                                                             rString.m_sCustomizationType = sType;
-                                                            m_arrayReourceEntries.Add(sName, rString);
+                                                            m_arrayResourceEntries.Add(sName, rString);
 
 
                                                             object oType = null;
                                                             // Entries with an empty type still go into the
                                                             // master list but into no type index.
-                                                            if ((m_arrayReourceTypes.ContainsKey(sType)) && (sType.Length > 0))
+                                                            if ((m_arrayResourceTypes.ContainsKey(sType)) && (sType.Length > 0))
                                                             {
                                                                 SortedDictionary<string, object> stringsInthisTye = null;
-                                                                if (m_arrayReourceTypes.TryGetValue(sType, out oType) && oType != null)
+                                                                if (m_arrayResourceTypes.TryGetValue(sType, out oType) && oType != null)
                                                                 {
                                                                     stringsInthisTye = (SortedDictionary<string, object>)oType;
                                                                     if (stringsInthisTye.ContainsKey(sName))
@@ -261,16 +261,16 @@ namespace IxneDor
                                                             {
                                                                 SortedDictionary<string, object> stringsInthisTye = new SortedDictionary<string, object>();
                                                                 stringsInthisTye.Add(sName, rString);
-                                                                m_arrayReourceTypes.Add(sType, stringsInthisTye);
+                                                                m_arrayResourceTypes.Add(sType, stringsInthisTye);
                                                             }
 
                                                             oType = null;
                                                             // The same applies to categories: an entry with an
                                                             // empty category goes into no category index.
-                                                            if ((m_arrayReourceCategories.ContainsKey(rString.m_sResourceCategory)) && (rString.m_sResourceCategory.Length > 0))
+                                                            if ((m_arrayResourceCategories.ContainsKey(rString.m_sResourceCategory)) && (rString.m_sResourceCategory.Length > 0))
                                                             {
                                                                 SortedDictionary<string, object> stringsInthisTye = null;
-                                                                if (m_arrayReourceCategories.TryGetValue(rString.m_sResourceCategory, out oType) && oType != null)
+                                                                if (m_arrayResourceCategories.TryGetValue(rString.m_sResourceCategory, out oType) && oType != null)
                                                                 {
                                                                     stringsInthisTye = (SortedDictionary<string, object>)oType;
                                                                     if (stringsInthisTye.ContainsKey(sName))
@@ -284,7 +284,7 @@ namespace IxneDor
                                                             {
                                                                 SortedDictionary<string, object> stringsInthisCat = new SortedDictionary<string, object>();
                                                                 stringsInthisCat.Add(sName, rString);
-                                                                m_arrayReourceCategories.Add(rString.m_sResourceCategory, stringsInthisCat);
+                                                                m_arrayResourceCategories.Add(rString.m_sResourceCategory, stringsInthisCat);
                                                             }
                                                         }
 
@@ -370,7 +370,7 @@ namespace IxneDor
         /// </summary>
         public void MergeTempResourceIntoExistingResource( SortedDictionary<string,object> arrayTempResourceStrings )
         {
-            SortedDictionary<string, object>.Enumerator rIterator = m_arrayReourceEntries.GetEnumerator();
+            SortedDictionary<string, object>.Enumerator rIterator = m_arrayResourceEntries.GetEnumerator();
             rIterator.MoveNext();
             ResourceEntry rString = (ResourceEntry)rIterator.Current.Value;
 
@@ -401,11 +401,11 @@ namespace IxneDor
             // no IDs are generated.
             string sTempType = "Imported from EXCEL";
             object oType = null;
-            if ((m_arrayReourceTypes.ContainsKey(sTempType)) && (sTempType.Length > 0))
+            if ((m_arrayResourceTypes.ContainsKey(sTempType)) && (sTempType.Length > 0))
             {
                 int iii = 0;
                 SortedDictionary<string, object> stringsInthisType = null;
-                if (m_arrayReourceTypes.TryGetValue(sTempType, out oType))
+                if (m_arrayResourceTypes.TryGetValue(sTempType, out oType))
                 {
                     if (oType != null)
                     {
@@ -488,25 +488,25 @@ namespace IxneDor
             rString.m_eStatus = CustomEntry.eStatus.Modified;
 
             sName = rString.m_sResourceID + rString.m_sResourceDefaultValue;
-            if (m_arrayReourceEntries.ContainsKey(sName))
+            if (m_arrayResourceEntries.ContainsKey(sName))
             {
                 // Resource string with same ID and same default value will be the same resource string.
                 // The preveus one will be overwritten by the later one as our assumption
-                m_arrayReourceEntries.Remove(sName);
+                m_arrayResourceEntries.Remove(sName);
             }
 
             rString.m_eResourceCategory = CustomizationResType.TempImport;
             rString.m_sResourceCategory = Customization.TranslateResourceType(rString.m_eResourceCategory);
             rString.m_sModuleName = rString.m_sCustomizationType = "Imported from Excel";
-            m_arrayReourceEntries.Add(sName, rString);
+            m_arrayResourceEntries.Add(sName, rString);
 
             string sType = "Imported from EXCEL";
             object oType = null;
             // The type name is a non-empty constant, so the length check always passes.
-            if ((m_arrayReourceTypes.ContainsKey(sType)) && (sType.Length > 0))
+            if ((m_arrayResourceTypes.ContainsKey(sType)) && (sType.Length > 0))
             {
                 SortedDictionary<string, object> stringsInthisTye = null;
-                if (m_arrayReourceTypes.TryGetValue(sType, out oType) == true)
+                if (m_arrayResourceTypes.TryGetValue(sType, out oType) == true)
                 {
                     if (oType != null)
                     {
@@ -523,7 +523,7 @@ namespace IxneDor
             {
                 SortedDictionary<string, object> stringsInthisTye = new SortedDictionary<string, object>();
                 stringsInthisTye.Add(sName, rString);
-                m_arrayReourceTypes.Add(sType, stringsInthisTye);
+                m_arrayResourceTypes.Add(sType, stringsInthisTye);
             }
         }
 
@@ -549,7 +549,7 @@ namespace IxneDor
                             if (rString.LoadFatClientDefaultResourceEntryFromXML(xReader))
                             {
                                 string sName = rString.m_sModuleName + rString.m_sResourceID + rString.m_sResourceDefaultValue;
-                                if (m_arrayReourceEntries.ContainsKey(sName))
+                                if (m_arrayResourceEntries.ContainsKey(sName))
                                 {
                                     string sDuplicate = "Duplicate Resource [ID=" + sName + "] found in XML file, the later one will overwrite the previouse one";
                                     System.Windows.Forms.MessageBox.Show(sDuplicate);
@@ -557,7 +557,7 @@ namespace IxneDor
                                 else
                                 {
                                     rString.m_eStatus = CustomEntry.eStatus.Default;
-                                    m_arrayReourceEntries.Add(sName, rString);
+                                    m_arrayResourceEntries.Add(sName, rString);
                                     object oType = null;
                                     string sType = rString.m_sModuleName;
                                     if( sType != null && sType.Length > 0 )
@@ -568,10 +568,10 @@ namespace IxneDor
                                     // Creates the type index on first use. Unlike the other
                                     // loaders, a key already present in the index would make Add
                                     // throw.
-                                    if ((!m_arrayReourceTypes.ContainsKey(sType)) || (!m_arrayReourceTypes.TryGetValue(sType, out oType)))
+                                    if ((!m_arrayResourceTypes.ContainsKey(sType)) || (!m_arrayResourceTypes.TryGetValue(sType, out oType)))
                                     {
                                         stringsInthisTye = new SortedDictionary<string, object>();
-                                        m_arrayReourceTypes.Add(sType, stringsInthisTye);
+                                        m_arrayResourceTypes.Add(sType, stringsInthisTye);
                                     }
                                     else
                                     {
@@ -583,10 +583,10 @@ namespace IxneDor
                                     SortedDictionary<string, object> stringsInthisCat = null;
                                     // An entry here is indexed under its category even when the
                                     // category is empty, unlike in LoadEntityEntriesFromXML.
-                                    if ((!m_arrayReourceCategories.ContainsKey(rString.m_sResourceCategory)) || (!m_arrayReourceCategories.TryGetValue(rString.m_sResourceCategory, out oType)))
+                                    if ((!m_arrayResourceCategories.ContainsKey(rString.m_sResourceCategory)) || (!m_arrayResourceCategories.TryGetValue(rString.m_sResourceCategory, out oType)))
                                     {
                                         stringsInthisCat = new SortedDictionary<string, object>();
-                                        m_arrayReourceCategories.Add(rString.m_sResourceCategory, stringsInthisCat);
+                                        m_arrayResourceCategories.Add(rString.m_sResourceCategory, stringsInthisCat);
                                     }
                                     else
                                     {
@@ -647,7 +647,7 @@ namespace IxneDor
 
         public SortedDictionary<string, object> GetDefaultResourceEntries()
         {
-            return m_arrayReourceEntries;
+            return m_arrayResourceEntries;
         }
 
         public SortedDictionary<string, object> GetSearchResultStrings()
@@ -657,12 +657,12 @@ namespace IxneDor
 
         public SortedDictionary<string, object> GetResourceTypes()
         {
-            return m_arrayReourceTypes;
+            return m_arrayResourceTypes;
         }
 
         public SortedDictionary<string, object> GetResourceCategories()
         {
-            return m_arrayReourceCategories;
+            return m_arrayResourceCategories;
         }
     }
 }
