@@ -246,22 +246,22 @@ namespace IxneDor
                                                             // master list but into no type index.
                                                             if ((m_arrayResourceTypes.ContainsKey(sType)) && (sType.Length > 0))
                                                             {
-                                                                SortedDictionary<string, object> stringsInthisTye = null;
+                                                                SortedDictionary<string, object> stringsInthisType = null;
                                                                 if (m_arrayResourceTypes.TryGetValue(sType, out oType) && oType != null)
                                                                 {
-                                                                    stringsInthisTye = (SortedDictionary<string, object>)oType;
-                                                                    if (stringsInthisTye.ContainsKey(sName))
+                                                                    stringsInthisType = (SortedDictionary<string, object>)oType;
+                                                                    if (stringsInthisType.ContainsKey(sName))
                                                                     {
-                                                                        stringsInthisTye.Remove(sName);
+                                                                        stringsInthisType.Remove(sName);
                                                                     }
-                                                                    stringsInthisTye.Add(sName, rString);
+                                                                    stringsInthisType.Add(sName, rString);
                                                                 }
                                                             }
                                                             else if (sType.Length > 0)
                                                             {
-                                                                SortedDictionary<string, object> stringsInthisTye = new SortedDictionary<string, object>();
-                                                                stringsInthisTye.Add(sName, rString);
-                                                                m_arrayResourceTypes.Add(sType, stringsInthisTye);
+                                                                SortedDictionary<string, object> stringsInthisType = new SortedDictionary<string, object>();
+                                                                stringsInthisType.Add(sName, rString);
+                                                                m_arrayResourceTypes.Add(sType, stringsInthisType);
                                                             }
 
                                                             oType = null;
@@ -269,15 +269,15 @@ namespace IxneDor
                                                             // empty category goes into no category index.
                                                             if ((m_arrayResourceCategories.ContainsKey(rString.m_sResourceCategory)) && (rString.m_sResourceCategory.Length > 0))
                                                             {
-                                                                SortedDictionary<string, object> stringsInthisTye = null;
+                                                                SortedDictionary<string, object> stringsInthisCat = null;
                                                                 if (m_arrayResourceCategories.TryGetValue(rString.m_sResourceCategory, out oType) && oType != null)
                                                                 {
-                                                                    stringsInthisTye = (SortedDictionary<string, object>)oType;
-                                                                    if (stringsInthisTye.ContainsKey(sName))
+                                                                    stringsInthisCat = (SortedDictionary<string, object>)oType;
+                                                                    if (stringsInthisCat.ContainsKey(sName))
                                                                     {
-                                                                        stringsInthisTye.Remove(sName);
+                                                                        stringsInthisCat.Remove(sName);
                                                                     }
-                                                                    stringsInthisTye.Add(sName, rString);
+                                                                    stringsInthisCat.Add(sName, rString);
                                                                 }
                                                             }
                                                             else if (rString.m_sResourceCategory.Length > 0)
@@ -505,25 +505,25 @@ namespace IxneDor
             // The type name is a non-empty constant, so the length check always passes.
             if ((m_arrayResourceTypes.ContainsKey(sType)) && (sType.Length > 0))
             {
-                SortedDictionary<string, object> stringsInthisTye = null;
+                SortedDictionary<string, object> stringsInthisType = null;
                 if (m_arrayResourceTypes.TryGetValue(sType, out oType) == true)
                 {
                     if (oType != null)
                     {
-                        stringsInthisTye = (SortedDictionary<string, object>)oType;
-                        if (stringsInthisTye.ContainsKey(sName))
+                        stringsInthisType = (SortedDictionary<string, object>)oType;
+                        if (stringsInthisType.ContainsKey(sName))
                         {
-                            stringsInthisTye.Remove(sName);
+                            stringsInthisType.Remove(sName);
                         }
-                        stringsInthisTye.Add(sName, rString);
+                        stringsInthisType.Add(sName, rString);
                     }
                 }
             }
             else
             {
-                SortedDictionary<string, object> stringsInthisTye = new SortedDictionary<string, object>();
-                stringsInthisTye.Add(sName, rString);
-                m_arrayResourceTypes.Add(sType, stringsInthisTye);
+                SortedDictionary<string, object> stringsInthisType = new SortedDictionary<string, object>();
+                stringsInthisType.Add(sName, rString);
+                m_arrayResourceTypes.Add(sType, stringsInthisType);
             }
         }
 
@@ -563,21 +563,21 @@ namespace IxneDor
                                     if( sType != null && sType.Length > 0 )
                                     {
                                     rString.m_sCustomizationType = sType;
-                                    SortedDictionary<string, object> stringsInthisTye = null;
+                                    SortedDictionary<string, object> stringsInthisType = null;
 
                                     // Creates the type index on first use. Unlike the other
                                     // loaders, a key already present in the index would make Add
                                     // throw.
                                     if ((!m_arrayResourceTypes.ContainsKey(sType)) || (!m_arrayResourceTypes.TryGetValue(sType, out oType)))
                                     {
-                                        stringsInthisTye = new SortedDictionary<string, object>();
-                                        m_arrayResourceTypes.Add(sType, stringsInthisTye);
+                                        stringsInthisType = new SortedDictionary<string, object>();
+                                        m_arrayResourceTypes.Add(sType, stringsInthisType);
                                     }
                                     else
                                     {
-                                        stringsInthisTye = (SortedDictionary<string, object>)oType;
+                                        stringsInthisType = (SortedDictionary<string, object>)oType;
                                     }
-                                    stringsInthisTye.Add(sName, rString);
+                                    stringsInthisType.Add(sName, rString);
 
                                     oType = null;
                                     SortedDictionary<string, object> stringsInthisCat = null;
