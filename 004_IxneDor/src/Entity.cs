@@ -403,7 +403,7 @@ namespace IxneDor
             object oType = null;
             if ((m_arrayResourceTypes.ContainsKey(sTempType)) && (sTempType.Length > 0))
             {
-                int iii = 0;
+                int iEntry = 0;
                 SortedDictionary<string, object> stringsInthisType = null;
                 if (m_arrayResourceTypes.TryGetValue(sTempType, out oType))
                 {
@@ -421,11 +421,11 @@ namespace IxneDor
                                 // The counter counts every entry visited, not only those lacking
                                 // an ID, so generated numbers can skip. Example: the third entry
                                 // in key order gets "AutoGenID2".
-                                rstring.m_sResourceID = "AutoGenID" + iii.ToString();
+                                rstring.m_sResourceID = "AutoGenID" + iEntry.ToString();
                             }
 
                             enu.MoveNext();
-                            iii++;
+                            iEntry++;
                             rstring = (ResourceEntry)enu.Current.Value;
                         };
                     }
@@ -439,9 +439,9 @@ namespace IxneDor
         /// null dictionary makes this do nothing, and a later entry with a key already present
         /// replaces the earlier one.
         /// </summary>
-        public void AddTempResourceEntry(string sDefault, string sCustom, SortedDictionary<string,object> oSort )
+        public void AddTempResourceEntry(string sDefault, string sCustom, SortedDictionary<string,object> arrayTempResourceStrings )
         {           
-            if( oSort == null )
+            if( arrayTempResourceStrings == null )
             {
                 return;
             }
@@ -456,10 +456,10 @@ namespace IxneDor
 
              // A new entry has no ID set here, so the key comes mostly from the default value.
              sName = rString.m_sResourceID + rString.m_sResourceDefaultValue;
-             if (oSort.ContainsKey(sName))
+             if (arrayTempResourceStrings.ContainsKey(sName))
              {
                 // Resource string with same ID and same default value will be the same resource string.
-                oSort.Remove(sName);
+                arrayTempResourceStrings.Remove(sName);
             }
 
             rString.m_eResourceCategory = CustomizationResType.TempImport;
@@ -467,9 +467,9 @@ namespace IxneDor
             rString.m_sModuleName = rString.m_sCustomizationType = "Imported from Excel";
 
             // Make sure that there's no duplication
-            if (oSort.ContainsKey(sName) == false)
+            if (arrayTempResourceStrings.ContainsKey(sName) == false)
             {
-                oSort.Add(sName, rString);
+                arrayTempResourceStrings.Add(sName, rString);
             }
         }
 
