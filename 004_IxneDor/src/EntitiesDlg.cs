@@ -43,7 +43,7 @@ namespace IxneDor
         /// Set while treeView1_AfterSelect refills the grid, so dataGridView1_CellEndEdit returns
         /// at once during the reload.
         /// </summary>
-        private bool m_bReseting;
+        private bool m_bResetting;
 
         //
         // Constructor, Destructor
@@ -53,7 +53,7 @@ namespace IxneDor
             InitializeComponent();
             this.HelpRequested += new HelpEventHandler(EntitiesDlg_HelpRequested);
             m_Integrator = new Integrator();
-            m_bReseting = false;
+            m_bResetting = false;
             m_sXMLImportFile = "";
             m_sXMLExportFile = "";
 
@@ -369,7 +369,7 @@ namespace IxneDor
         private void dataGridView1_CellEndEdit(Object sender, DataGridViewCellEventArgs e)
         {
             // treeView1_AfterSelect sets this while refilling rows.
-            if (m_bReseting)
+            if (m_bResetting)
                 return;
 
             // A new row gets its entry in dataGridView1_RowValidated, so end-edit handling skips
@@ -841,7 +841,7 @@ namespace IxneDor
                     return;
 
                 // Suppress cell edit handling while the rows are reloaded
-                m_bReseting = true;
+                m_bResetting = true;
 
                 dataGridView1.Rows.Clear();
 
@@ -903,7 +903,7 @@ namespace IxneDor
                 }
             }
 
-            m_bReseting = false;
+            m_bResetting = false;
         }
 
 #endregion
@@ -1126,7 +1126,7 @@ namespace IxneDor
 
             // Check modified or added the last column only. We can manage them instead of calling the event
             // such as CommentChanged or LastRowInfoAdded;
-            bool bMofiedOrAdded = false;
+            bool bModifiedOrAdded = false;
 
             SortedDictionary<string, EntityEntry> entities = m_Integrator.m_oEntity.GetEntities();
 
@@ -1157,14 +1157,14 @@ namespace IxneDor
                     // Icon Bars entries count here, though button_Apply_Click skips them.
                     if (ce.m_sResourceCustomValue != ce.m_sLastAppliedCustomValue)
                     {
-                        bMofiedOrAdded = true;
+                        bModifiedOrAdded = true;
                         break;
                     }
                     customEnumerator.MoveNext();
                     ce = customEnumerator.Current.Value;
                 }
 
-                if (bMofiedOrAdded)
+                if (bModifiedOrAdded)
                     break;
 
                 entityEnumerator.MoveNext();
@@ -1172,7 +1172,7 @@ namespace IxneDor
             }
 
             // We applied the changes at least once, we activate the Deploy button.
-            if (bMofiedOrAdded && !m_bAppliedEntityCustomization)
+            if (bModifiedOrAdded && !m_bAppliedEntityCustomization)
             {
                 buttonApply.Enabled = true;
                 m_bDeployReady = true;
