@@ -89,7 +89,7 @@ namespace IxneDor
                 string sValue = (Value == null) ? "" : Value.ToString();
                 regKey.Close();
 
-                if (sValue.ToLower().ToString() != "yes")
+                if (sValue.ToLower() != "yes")
                 {
                     menu_File.DropDownItems.Remove(toolStripMenuItem1);
                 }
