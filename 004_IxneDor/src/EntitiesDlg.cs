@@ -653,7 +653,7 @@ namespace IxneDor
 
         private void menu_file_AdvancedCustomization_Click(object sender, EventArgs e)
         {
-            CustomzationDetailDlg dlgDetails = new CustomzationDetailDlg(m_Integrator, m_bDeployReady);
+            CustomizationDetailDlg dlgDetails = new CustomizationDetailDlg(m_Integrator, m_bDeployReady);
             dlgDetails.ShowDialog();
             // The details dialog decides deploy readiness from here on.
             m_bDeployReady = dlgDetails.ReadyForDeploy();

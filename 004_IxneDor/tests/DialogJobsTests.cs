@@ -256,7 +256,7 @@ namespace IxneDor.Tests
         public void AdvancedCustomization_EditsAResource_DeployBecomesReady()
         {
             int found = 0;
-            Run("menu_file_AdvancedCustomization_Click", "CustomzationDetailDlg", (Action<Form>)(f =>
+            Run("menu_file_AdvancedCustomization_Click", "CustomizationDetailDlg", (Action<Form>)(f =>
             {
                 Control<TextBox>(f, "textBoxSearch").Text = "delete this";
                 Click(f, "buttonSearch");

@@ -1,6 +1,6 @@
 namespace IxneDor.Dialogs
 {
-    partial class CustomzationDetailDlg
+    partial class CustomizationDetailDlg
     {
         private System.Windows.Forms.TreeView treeViewResources;
         private System.Windows.Forms.Label labelSearch;
@@ -143,7 +143,7 @@ namespace IxneDor.Dialogs
             this.buttonClose.TabIndex = 4;
             this.buttonClose.Text = "Close";
             // 
-            // CustomzationDetailDlg
+            // CustomizationDetailDlg
             // 
             this.AcceptButton = this.buttonSearch;
             this.CancelButton = this.buttonClose;
@@ -156,7 +156,7 @@ namespace IxneDor.Dialogs
             this.Controls.Add(this.dataGridViewResources);
             this.Controls.Add(this.buttonClose);
             this.MinimizeBox = false;
-            this.Name = "CustomzationDetailDlg";
+            this.Name = "CustomizationDetailDlg";
             this.ShowInTaskbar = false;
             this.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent;
             this.Text = "Advanced Customization";

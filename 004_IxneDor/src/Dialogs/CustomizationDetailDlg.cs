@@ -9,7 +9,7 @@ namespace IxneDor.Dialogs
     /// or those a search finds; the custom value and comment of each can be edited. An edited
     /// resource is marked Modified and makes the customization ready for deploy.
     /// </summary>
-    public partial class CustomzationDetailDlg : Form
+    public partial class CustomizationDetailDlg : Form
     {
         private const int ColumnCustom = 4;
         private const int ColumnComment = 5;
@@ -17,7 +17,7 @@ namespace IxneDor.Dialogs
         private Integrator m_Integrator;
         private bool m_bDeployReady;
 
-        public CustomzationDetailDlg(Integrator integrator, bool deployReady)
+        public CustomizationDetailDlg(Integrator integrator, bool deployReady)
         {
             InitializeComponent();
             m_Integrator = integrator;
