@@ -163,7 +163,7 @@ namespace IxneDor
 			// false is returned.
 			bool bHasDuplicateEntry = false;
 			string sEntityName = "";
-			string sDupEntityName = "";
+			string sDupDefault = "";
 
 			sErrMsg = "";
 
@@ -216,9 +216,9 @@ namespace IxneDor
 						if (ce != currentEntry &&
 							string.Compare(sDefault, ce.m_sResourceDefaultValue, true) == 0)
 						{
-							sDupEntityName = ce.m_sResourceDefaultValue;
+							sDupDefault = ce.m_sResourceDefaultValue;
 							bHasDuplicateEntry = true;
-							sErrMsg = string.Format(Properties.Resources.MSG_ERROR_DUPLICATE_ENTITY_ENTRY, sDupEntityName, sEntityName);
+							sErrMsg = string.Format(Properties.Resources.MSG_ERROR_DUPLICATE_ENTITY_ENTRY, sDupDefault, sEntityName);
 							break;
 						}
 
@@ -404,7 +404,7 @@ namespace IxneDor
             CustomEntry currentEntry = (CustomEntry)dataGridView1.Rows[e.RowIndex].Tag;
             bool bIsDup = false;
             string sEntityName = "";
-            string sDupEntityName = "";
+            string sDupDefault = "";
             string sErrMsg = "";
 
             // Since icon bars entities can not be moved, there is nothing to worry about duplicates.
@@ -450,9 +450,9 @@ namespace IxneDor
                         if (string.Compare(sDefaultString, ce.m_sResourceDefaultValue, true) == 0 
                             && ce != currentEntry)     // Not to worry about same item 
                         {
-                            sDupEntityName = ce.m_sResourceDefaultValue;
+                            sDupDefault = ce.m_sResourceDefaultValue;
                             bIsDup = true;
-                            sErrMsg = string.Format(Properties.Resources.MSG_ERROR_DUPLICATE_ENTITY_ENTRY, sDupEntityName, sEntityName);
+                            sErrMsg = string.Format(Properties.Resources.MSG_ERROR_DUPLICATE_ENTITY_ENTRY, sDupDefault, sEntityName);
                             break;
                         }
 
