@@ -434,13 +434,13 @@ namespace IxneDor
                         continue;
                     }
 
-                    SortedDictionary<string, CustomEntry> customEntries2 = entityEntry.GetStringEntries();
+                    SortedDictionary<string, CustomEntry> entityCustomEntries = entityEntry.GetStringEntries();
 
                     SortedDictionary<string, CustomEntry>.Enumerator customEnumerator;
 
                     CustomEntry ce;
 
-                    customEnumerator = customEntries2.GetEnumerator();
+                    customEnumerator = entityCustomEntries.GetEnumerator();
 
                     customEnumerator.MoveNext();
                     ce = customEnumerator.Current.Value;
