@@ -272,15 +272,15 @@ namespace Valraria.Authentication
       /// <returns>success if username was retrieved</returns>
      public bool GetIdentity(string Token, ref string Server, ref string Database, ref string Uid)
       {
-         bool isEdit = (string.IsNullOrEmpty(Token) == false) && Token.EndsWith("w");
+         bool windowsAuthentication = (string.IsNullOrEmpty(Token) == false) && Token.EndsWith("w");
 
-         TokenManager tokenManagerCOM = GetTokenManager(isEdit);
+         TokenManager tokenManagerCOM = GetTokenManager(windowsAuthentication);
          try
          {
-            string strPassword;
-            string strUid;
+            string strVendorId;
+            string strAppId;
 
-            Uid = tokenManagerCOM.GetUserIdentity(Token, out Database, out Server, out strUid, out strPassword);
+            Uid = tokenManagerCOM.GetUserIdentity(Token, out Database, out Server, out strAppId, out strVendorId);
             return string.IsNullOrEmpty(Uid) == false;
          }
          catch
@@ -361,10 +361,10 @@ namespace Valraria.Authentication
 
          string strDatabase;
          string strServer;
-         string strUid;
-         string strPassword;
+         string strAppId;
+         string strVendorId;
 
-         string uid = tokenManager.GetUserIdentity(token, out strDatabase, out strServer, out strUid, out strPassword);
+         string uid = tokenManager.GetUserIdentity(token, out strDatabase, out strServer, out strAppId, out strVendorId);
 
          System.Diagnostics.Trace.WriteLine(string.Format(">MxAuth::RevokeAccessToken {0} {1} {2} - Identity", strServer, strDatabase, uid));
 
