@@ -26,6 +26,6 @@ public interface ILoginManagerCOM
     /// </summary>
     bool GetIdentity(string Token, ref String Server, ref String Database, ref String Uid);
     bool GetSystemCredentials(ref string SystemUid, ref string SystemPassword);
-    bool GetDatabaseVersion(string database, string userId, string password, ref int major, ref int ninor, ref int revision);
+    bool GetDatabaseVersion(string database, string userId, string password, ref int major, ref int minor, ref int revision);
     bool RevokeAccessToken(string token, string userId);
 }

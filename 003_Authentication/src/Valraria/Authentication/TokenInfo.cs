@@ -16,7 +16,7 @@ namespace Valraria.Authentication
         internal DateTime CreateDate;
         internal DateTime RefreshDate;
         internal static int REFRESHEXPIREMINUTES = 10;
-        internal static int CREATEEXPREDAYS = 1;
+        internal static int CREATEEXPIREDAYS = 1;
         internal static int PROCESSCACHESECONDS = 10;
 
         public TokenInfo(string userId, string database, string server, string AppId, string VendorId)
@@ -46,7 +46,7 @@ namespace Valraria.Authentication
             }
 
             TimeSpan sinceCreate = now - CreateDate;
-            if (sinceCreate.TotalDays > CREATEEXPREDAYS)
+            if (sinceCreate.TotalDays > CREATEEXPIREDAYS)
             {
                 return true;
             }

@@ -377,7 +377,7 @@ namespace Valraria.Authentication
             {
                 // A row is purged when it is older than the create limit or idle longer than
                 // the refresh limit, whichever happens first.
-                DateTime MinCreate = DateTime.UtcNow.AddDays(-TokenInfo.CREATEEXPREDAYS);
+                DateTime MinCreate = DateTime.UtcNow.AddDays(-TokenInfo.CREATEEXPIREDAYS);
                 DateTime MinRefresh = DateTime.UtcNow.AddMinutes(-TokenInfo.REFRESHEXPIREMINUTES);
                 using (SqlConnection connection = new SqlConnection(m_ConnectionString))
                 {
