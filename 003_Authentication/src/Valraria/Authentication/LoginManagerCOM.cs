@@ -345,8 +345,7 @@ namespace Valraria.Authentication
             string strDatabase;
 
             NetMaConfig netMaConfig = new NetMaConfig();
-            string strUid;
-            strUid = netMaConfig.GetTokenCredentials(out strPassword, out strServer, out strDatabase);
+            string strUid = netMaConfig.GetTokenCredentials(out strPassword, out strServer, out strDatabase);
 
             _connectionString = string.Format("SERVER={0};DATABASE={1};UID={2};PASSWORD={3}", strServer, strDatabase, strUid, strPassword);
             _connectionStringWindows = string.Format("SERVER={0};DATABASE={1};Trusted_Connection=yes;", strServer, strDatabase);

@@ -171,12 +171,9 @@ namespace Valraria.Authentication
                     return null;
                 }
 
-                string sVendorId = null;
-                string sAppId = null;
-
                 // The vendor and application ids are always null here; the token gets only the
                 // user, database, server and authentication-mode marker.
-                info.issued_token = tokenManager.GetToken(info.UserId, info.Database, info.Server, sVendorId, sAppId, code.EndsWith("w"));
+                info.issued_token = tokenManager.GetToken(info.UserId, info.Database, info.Server, null, null, code.EndsWith("w"));
 
                 info.issued_refresh_token = refresh_token = refreshManager.GetRefreshToken(info.UserId, info.Database, info.Server, info.client_id, info.scopeFlags, code.EndsWith("w"), PKCE);
 
@@ -215,11 +212,7 @@ namespace Valraria.Authentication
 
         private OAuthCodeInfo GetOAuthCodeInfo(string code)
         {
-            OAuthCodeInfo info;
-
-            info = GetInfoFromSQL(code);
-
-            return info;
+            return GetInfoFromSQL(code);
         }
 
         private OAuthCodeInfo GetInfoFromSQL(string code)

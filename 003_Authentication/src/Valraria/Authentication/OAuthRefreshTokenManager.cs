@@ -180,14 +180,10 @@ namespace Valraria.Authentication
                 return null;
             }
 
-            // legacy OAuth2 support
-            string abKey = null;
-            string loginString = null;
-
             // The authentication mode comes from the token's last character, not from any stored
             // column.
             bool WindowsAuthentication = old_refresh_token.EndsWith("w");
-            string access_token = tokenManager.GetToken(info.UserId, info.Database, info.Server, loginString, abKey, WindowsAuthentication);
+            string access_token = tokenManager.GetToken(info.UserId, info.Database, info.Server, null, null, WindowsAuthentication);
             if (access_token == null)
             {
                 return null;
@@ -247,9 +243,7 @@ namespace Valraria.Authentication
 
         private OAuthRefreshTokenInfo GetOAuthRefreshTokenInfo(string refresh_token)
         {
-            OAuthRefreshTokenInfo orti = GetInfoFromSQL(refresh_token);
-
-            return orti;
+            return GetInfoFromSQL(refresh_token);
         }
 
         /// <summary>

@@ -136,11 +136,7 @@ namespace Valraria.Authentication
 
         private SAMLStateInfo GetSAMLStateInfo(string code)
         {
-            SAMLStateInfo info;
-
-            info = GetInfoFromSQL(code);
-
-            return info;
+            return GetInfoFromSQL(code);
         }
 
         /// <summary>

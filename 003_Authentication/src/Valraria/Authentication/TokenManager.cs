@@ -271,9 +271,7 @@ namespace Valraria.Authentication
                         {
                             // AppId and VendorId are not stored in the table, so tokens read back from
                             // SQL always carry empty strings for them.
-                            string AppId = "";
-                            string VendorId = "";
-                            Info = new TokenInfo(reader.GetString(0), reader.GetString(1), reader.GetString(2), AppId, VendorId);
+                            Info = new TokenInfo(reader.GetString(0), reader.GetString(1), reader.GetString(2), "", "");
                             Info.CreateDate = reader.GetDateTime(3);
                             Info.RefreshDate = reader.GetDateTime(4);
                         }

@@ -229,8 +229,7 @@ namespace Valraria.Authentication.Token
         {
             TokenState state = null;
             identity = null;
-            string strConnIdentity = GetTokenConnectionString(m_token);
-            using (SqlConnection connection = new SqlConnection(strConnIdentity))
+            using (SqlConnection connection = new SqlConnection(GetTokenConnectionString(m_token)))
             {
                 connection.Open();
                 SqlCommand command = connection.CreateCommand();
