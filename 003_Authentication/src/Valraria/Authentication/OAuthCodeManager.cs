@@ -388,9 +388,8 @@ namespace Valraria.Authentication
                         conn.Close();
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
-                    String s = ex.Message;
                 }
             }
         }

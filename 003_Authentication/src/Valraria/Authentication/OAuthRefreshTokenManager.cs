@@ -435,9 +435,8 @@ namespace Valraria.Authentication
                         connection.Close();
                     }
                 }
-                catch (Exception e)
+                catch (Exception)
                 {
-                    string err = e.Message;
                 }
             }
         }

@@ -256,9 +256,8 @@ namespace Valraria.Authentication
                         conn.Close();
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
-                    String s = ex.Message;
                 }
             }
         }
@@ -319,9 +318,8 @@ VALUES (@INDEX, @RETURNPATH, @NAMEID, @FORMAT, @NQ, @SPNQ, @TIME)";
                         conn.Close();
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
-                    String s = ex.Message;
                 }
             }
         }

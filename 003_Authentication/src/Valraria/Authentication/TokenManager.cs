@@ -158,9 +158,8 @@ namespace Valraria.Authentication
                         return true;
                     }
                 }
-                catch (Exception ex)
+                catch (Exception)
                 {
-                    String dummy = ex.Message;
                 }
             }
             return false;

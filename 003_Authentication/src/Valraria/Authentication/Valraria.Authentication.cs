@@ -609,9 +609,8 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
                         myConnection.Close();
                     }
                 }
-                catch(Exception e)
+                catch(Exception)
                 {
-                    string _dummy = e.Message;
                 }
 
                 failuresTableCreated = true;
@@ -643,9 +642,8 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
                     myConnection.Close();
                 }
             }
-            catch(Exception e)
+            catch(Exception)
             {
-                string _dummy = e.Message;
             }
         }
 
@@ -670,9 +668,8 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
                     myConnection.Close();
                 }
             }
-            catch (Exception e)
+            catch (Exception)
             {
-                string _dummy = e.Message;
             }
         }
 
@@ -708,9 +705,8 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
                     myConnection.Close();
                 }
             }
-            catch (Exception e)
+            catch (Exception)
             {
-                string _dummy = e.Message;
             }
 
             return failureUserInfo;
@@ -750,9 +746,8 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
                     myConnection.Close();
                 }
             }
-            catch (Exception e)
+            catch (Exception)
             {
-                string _dummy = e.Message;
             }
 
             return failureUserInfos;
