@@ -51,7 +51,7 @@ namespace Example
             Console.WriteLine("  {0} -> {1}", what, value ?? "(null)");
         }
 
-        // Job 7: the address books, identity providers and failed-login bookkeeping.
+        // The address books, identity providers and failed-login bookkeeping.
         static void LoginManagerJob(bool windows)
         {
             Console.WriteLine("LoginManager");
@@ -75,7 +75,7 @@ namespace Example
             Show("DeleteFailureAttemptUserInfo, GetFailureUserInfo", LoginManager.GetFailureUserInfo(windows, AddressBook, "example"));
         }
 
-        // Job 1: access tokens.
+        // Access tokens.
         static string TokenManagerJob(bool windows)
         {
             Console.WriteLine("TokenManager");
@@ -93,7 +93,7 @@ namespace Example
             return token;
         }
 
-        // Job 2: reading a stored token the way a COM client does.
+        // Reading a stored token the way a COM client does.
         static void TokenReaderJob(string token)
         {
             Console.WriteLine("TokenReader");
@@ -107,7 +107,7 @@ namespace Example
             Show("GetSystemCredentials", uid + " / " + password);
         }
 
-        // Job 3: OAuth client registrations.
+        // OAuth client registrations.
         static string OAuthClientJob(string connection)
         {
             Console.WriteLine("OAuthClient");
@@ -134,7 +134,7 @@ namespace Example
                 return Convert.ToBase64String(sha.ComputeHash(System.Text.Encoding.ASCII.GetBytes(verifier))).TrimEnd('=').Replace('+', '-').Replace('/', '_');
         }
 
-        // Job 4: authorization codes, with and without PKCE.
+        // Authorization codes, with and without PKCE.
         static void OAuthCodeManagerJob(string connection, bool windows, string clientId)
         {
             Console.WriteLine("OAuthCodeManager");
@@ -166,7 +166,7 @@ namespace Example
             Show("RevokeCode, IssueToken", codes.IssueToken(code, out refresh, clientId, tokens, refreshes, false));
         }
 
-        // Job 5: refresh tokens and their rotation.
+        // Refresh tokens and their rotation.
         static void OAuthRefreshTokenManagerJob(string connection, bool windows, string clientId)
         {
             Console.WriteLine("OAuthRefreshTokenManager");
@@ -188,7 +188,7 @@ namespace Example
             Show("RevokeRefreshToken, GetDatabase", refreshes.GetDatabase(refresh));
         }
 
-        // Job 6: single sign-on request states, session indexes and identity provider settings.
+        // Single sign-on request states, session indexes and identity provider settings.
         static void SAMLStateManagerJob(string connection)
         {
             Console.WriteLine("SAMLStateManager");
