@@ -28,7 +28,7 @@ namespace CustomActionVideos
 
 				CustomAccess customAccess = null;
 				CustomChildList childCustomList = null;
-				CustomIndependentList independentCustomElement = null;
+				CustomIndependentList independentCustomList = null;
 
 				string custFilter = null;
 				string loginString = null;
@@ -49,17 +49,16 @@ namespace CustomActionVideos
 				childCustomList = customAccess.ReadChildList(custFilter);
 
 				table = new DataTable();
-				DataColumnCollection colCollection = (DataColumnCollection) table.Columns;
-				colCollection.AddRange(new DataColumn[] { new DataColumn("Title"), new DataColumn("Director"), new DataColumn("Year"), new DataColumn("Rating"), new DataColumn("Category"), new DataColumn("Status"), new DataColumn("Rental"), new DataColumn("Due"), new DataColumn("Return") });
+				table.Columns.AddRange(new DataColumn[] { new DataColumn("Title"), new DataColumn("Director"), new DataColumn("Year"), new DataColumn("Rating"), new DataColumn("Category"), new DataColumn("Status"), new DataColumn("Rental"), new DataColumn("Due"), new DataColumn("Return") });
 
 				// Read all videos from the independentdb which are connected to the current address book entry
 				foreach (CustomChild customEntry in childCustomList)
 				{
 					custFilter = "EQ(CustomId," + customEntry.Text1 + ")";
-					independentCustomElement = customAccess.ReadIndependentList(custFilter);
+					independentCustomList = customAccess.ReadIndependentList(custFilter);
 			
 					Valraria.Data.CustomIndependent videoEntry = null;
-					videoEntry = independentCustomElement.Item(0);
+					videoEntry = independentCustomList.Item(0);
 					
 					if(videoEntry != null)
 					{
@@ -104,7 +103,7 @@ namespace CustomActionVideos
 
 			CustomAccess customAccess = null;
 			CustomChildList childCustomList = null;
-			CustomIndependentList independentCustomElement = null;
+			CustomIndependentList independentCustomList = null;
 
 			string custFilter = null;
 			string loginString = null;
@@ -125,17 +124,16 @@ namespace CustomActionVideos
 			childCustomList = customAccess.ReadChildList(custFilter);
 
 			table = new DataTable();
-			DataColumnCollection colCollection = (DataColumnCollection) table.Columns;
-			colCollection.AddRange(new DataColumn[] { new DataColumn("Title"), new DataColumn("Director"), new DataColumn("Year"), new DataColumn("Rating"), new DataColumn("Category"), new DataColumn("Status"), new DataColumn("Rental"), new DataColumn("Due"), new DataColumn("Return") });
+			table.Columns.AddRange(new DataColumn[] { new DataColumn("Title"), new DataColumn("Director"), new DataColumn("Year"), new DataColumn("Rating"), new DataColumn("Category"), new DataColumn("Status"), new DataColumn("Rental"), new DataColumn("Due"), new DataColumn("Return") });
 
 			// Read all videos from the independentdb which are connected to the current address book entry
 			foreach (CustomChild customEntry in childCustomList)
 			{
 				custFilter = "EQ(CustomId," + customEntry.Text1 + ")";
-				independentCustomElement = customAccess.ReadIndependentList(custFilter);
+				independentCustomList = customAccess.ReadIndependentList(custFilter);
 			
 				Valraria.Data.CustomIndependent videoEntry = null;
-				videoEntry = independentCustomElement.Item(0);
+				videoEntry = independentCustomList.Item(0);
 					
 				if(videoEntry != null)
 				{
