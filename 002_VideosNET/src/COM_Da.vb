@@ -143,11 +143,9 @@ Public Class COM_Da
     End Function
 
     Public Function AddVideo(ByVal VideoDataRow As System.Data.DataRow) As Boolean Implements IDataAccess.AddVideo
-        Dim DataRow As System.Data.DataRow
         Dim I As CustomIndependent
         Dim D As Detail
 
-        DataRow = VideoDataRow
         D = m_MaHost.CreateObject("Detail", m_LoginStr)
         I = m_MaHost.CreateObject("CustomIndependent", m_LoginStr)
 
@@ -157,21 +155,21 @@ Public Class COM_Da
 
         I.Clear()
         I.App_Id = "PELRAVEL_BPViewPlugins_Video"
-        I.Custom_Id = DataRow("VideoId")
+        I.Custom_Id = VideoDataRow("VideoId")
         I.Custom_Number = 0
-        I.Name = DataRow("Title")
-        I.Text1 = DataRow("Director")
-        I.Number1 = DataRow("Year")
-        I.Text2 = DataRow("Rating")
-        I.Text4 = DataRow("Category")
+        I.Name = VideoDataRow("Title")
+        I.Text1 = VideoDataRow("Director")
+        I.Number1 = VideoDataRow("Year")
+        I.Text2 = VideoDataRow("Rating")
+        I.Text4 = VideoDataRow("Category")
         ' New videos always start in stock (CheckFlag 1).
         I.Number2 = 1
 
         D.Clear()
-        D.Client_Id = DataRow("VideoId")
+        D.Client_Id = VideoDataRow("VideoId")
         D.Contact_Number = 0
         ' Concatenating with "" turns a DBNull genre into an empty string.
-        D.AlphaNumericCol = DataRow("Genre") & ""
+        D.AlphaNumericCol = VideoDataRow("Genre") & ""
         D.Type_Id = m_UDF_TypeId
 
         ' The video record is inserted first. The genre Detail is written only when the Genre
@@ -190,9 +188,7 @@ Public Class COM_Da
     Public Function UpdateVideo(ByVal VideoDataRow As System.Data.DataRow) As Boolean Implements IDataAccess.UpdateVideo
         Dim I As CustomIndependent
         Dim D As Detail
-        Dim DataRow As System.Data.DataRow
 
-        DataRow = VideoDataRow
         D = m_MaHost.CreateObject("Detail", m_LoginStr)
         I = m_MaHost.CreateObject("CustomIndependent", m_LoginStr)
 
@@ -202,14 +198,14 @@ Public Class COM_Da
 
         I.Clear()
         I.App_Id = "PELRAVEL_BPViewPlugins_Video"
-        I.Custom_Id = DataRow("VideoId")
+        I.Custom_Id = VideoDataRow("VideoId")
         I.Custom_Number = 0
         If I.Select(1) Then
-            I.Name = DataRow("Title")
-            I.Text1 = DataRow("Director")
-            I.Number1 = DataRow("Year")
-            I.Text2 = DataRow("Rating")
-            I.Text4 = DataRow("Category")
+            I.Name = VideoDataRow("Title")
+            I.Text1 = VideoDataRow("Director")
+            I.Number1 = VideoDataRow("Year")
+            I.Text2 = VideoDataRow("Rating")
+            I.Text4 = VideoDataRow("Category")
             If I.Update() = False Then
                 Return False
             End If
@@ -221,20 +217,20 @@ Public Class COM_Da
         If m_UDF_Created Then
             'The data of userdefined field is updated
             D.Clear()
-            D.Client_Id = DataRow("VideoId")
+            D.Client_Id = VideoDataRow("VideoId")
             D.Contact_Number = 0
             ' An existing genre row is updated. A video added before the Genre field existed has
             ' none, so one is inserted instead.
             If D.Select(1) Then
-                D.AlphaNumericCol = DataRow("Genre") & ""
+                D.AlphaNumericCol = VideoDataRow("Genre") & ""
                 If D.Update() = False Then
                     Return False
                 End If
             Else
                 D.Clear()
-                D.Client_Id = DataRow("VideoId")
+                D.Client_Id = VideoDataRow("VideoId")
                 D.Contact_Number = 0
-                D.AlphaNumericCol = DataRow("Genre") & ""
+                D.AlphaNumericCol = VideoDataRow("Genre") & ""
                 D.Type_Id = m_UDF_TypeId
 
                 If D.Insert() = False Then

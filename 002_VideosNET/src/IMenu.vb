@@ -45,13 +45,11 @@ Public Class IMenu
     
     Public Function UpdateMenu(ByRef UpdateMenuArrayObj As Object) As Boolean
         Dim UpdateMenuArray() As String
-        Dim bIsEnabled As Boolean
         Dim deCurrentDAT() As DataAccessMgr.DataAccessType
         Dim nDATCount As Integer
         Dim bAddMaxNET, bAddMaxAccess, bAddODBC As Boolean
         
         UpdateMenuArray = UpdateMenuArrayObj
-        bIsEnabled = True
 
         ' With no data access object yet, every command is disabled in slots 0 to 8 and the method
         ' returns early.

@@ -10,11 +10,6 @@ Imports VideosNET.ModDef
 ''' call hands out one row.
 ''' </summary>
 Public Class IWinData
-    Dim ds As New DataSet
-    Dim dt As DataTable
-    Dim dr As DataRow
-    Dim drCount As Integer
-
     Private m_ds As DataSet
     Private m_RowNo As Integer
 

@@ -97,7 +97,6 @@ Friend Module ModMain
         End Select
     End Function
     Public Function CurrentClientName() As String
-        Dim ret_name As String
         Dim ClientName As String
 
         ' Each part is trimmed as it is joined, so missing parts leave no double spaces. For
@@ -112,8 +111,7 @@ Friend Module ModMain
             ClientName = g_MaxRec.GetFieldValue("Company")
         End If
 
-        ret_name = ClientName
-        Return ret_name
+        Return ClientName
     End Function
 
     Public Function DayOfTheWeek(ByVal iDay As Integer) As String
@@ -298,7 +296,6 @@ Friend Module ModMain
         Dim iRow As Integer
         If g_MaxBP.GetRowCount(DLL_NAME, iRow) Then GoTo automation_error
 
-        Dim RowKey As Object = CStr(iRow) & "-" & IVideoDataRow.Item("VideoId")
         If g_MaxBP.InsertRow(DLL_NAME, _
                              Nothing, _
                              varValues) Then GoTo automation_error
@@ -389,14 +386,12 @@ automation_error:
             Exit Sub
         End If
 
-        Dim VideoId As String
-        VideoId = GetCurrentVideoId()
         ' Only OK goes on to delete. The database row is removed before the window row.
         If MessageBox.Show( _
                 "Are you sure you want to permanently delete this video from the database?", DLL_NAME, _
                 MessageBoxButtons.OKCancel, MessageBoxIcon.Question) <> _
             Windows.Forms.DialogResult.OK Then Exit Sub
-        If Not g_DataAccess.DeleteVideo(VideoId) Then
+        If Not g_DataAccess.DeleteVideo(IVideoId) Then
             MessageBox.Show( _
                "Error in operating 3rd party tables", DLL_NAME, _
                MessageBoxButtons.OK, MessageBoxIcon.Hand)

@@ -149,7 +149,6 @@ Public Class ODBC_Da
 
     Public Function AddVideo(ByVal VideoDataRow As DataRow) As Boolean _
                              Implements IDataAccess.AddVideo
-        Dim VideoRow As DataRow = VideoDataRow
         Dim oOleCon As New OdbcConnection(m_ConnStr)
         Dim sSQL As String
         sSQL = "INSERT INTO Custom_Independent " & _
@@ -158,17 +157,17 @@ Public Class ODBC_Da
             "VALUES ('PELRAVEL_BPViewPlugins_Video', ?, 0, ?, ?, ?, " & _
             "?, ?, 1)"
         Dim oOlCmdVideo As New OdbcCommand(sSQL, oOleCon)
-        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoRow("VideoId")
-        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Title", Odbc.OdbcType.VarChar)).Value = VideoRow("Title")
-        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Director", Odbc.OdbcType.VarChar)).Value = VideoRow("Director")
-        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Year", Odbc.OdbcType.Int)).Value = VideoRow("Year")
-        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Rating", Odbc.OdbcType.VarChar)).Value = VideoRow("Rating")
-        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Category", Odbc.OdbcType.VarChar)).Value = VideoRow("Category")
+        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoDataRow("VideoId")
+        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Title", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Title")
+        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Director", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Director")
+        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Year", Odbc.OdbcType.Int)).Value = VideoDataRow("Year")
+        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Rating", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Rating")
+        oOlCmdVideo.Parameters.Add(New Odbc.OdbcParameter("@Category", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Category")
 
         sSQL = "INSERT INTO C_Genre (Client_Id,Contact_Number,C_Genre) VALUES (?,0,?)"
         Dim oOleCmdGenre As New OdbcCommand(sSQL, oOleCon)
-        oOleCmdGenre.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoRow("VideoId")
-        oOleCmdGenre.Parameters.Add(New Odbc.OdbcParameter("@Genre", Odbc.OdbcType.VarChar)).Value = VideoRow("Genre")
+        oOleCmdGenre.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoDataRow("VideoId")
+        oOleCmdGenre.Parameters.Add(New Odbc.OdbcParameter("@Genre", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Genre")
 
         Dim bSuccess As Boolean = False
         Try
@@ -199,7 +198,6 @@ Public Class ODBC_Da
     Public Function UpdateVideo(ByVal VideoDataRow As DataRow) As Boolean _
                                 Implements IDataAccess.UpdateVideo
 
-        Dim VideoRow As DataRow = VideoDataRow
         Dim oOleCon As New OdbcConnection(m_ConnStr)
         Dim sSQL As String
         sSQL = "UPDATE Custom_Independent SET " & _
@@ -210,20 +208,20 @@ Public Class ODBC_Da
         ' Parameters are bound in the order they are added. VideoId is added last because its '?'
         ' comes last in the statement.
         Dim oOleCmdVideoUp As New Odbc.OdbcCommand(sSQL, oOleCon)
-        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Title", Odbc.OdbcType.VarChar)).Value = VideoRow("Title")
-        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Director", Odbc.OdbcType.VarChar)).Value = VideoRow("Director")
-        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Year", Odbc.OdbcType.Int)).Value = VideoRow("Year")
-        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Rating", Odbc.OdbcType.VarChar)).Value = VideoRow("Rating")
-        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Category", Odbc.OdbcType.VarChar)).Value = VideoRow("Category")
-        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoRow("VideoId")
+        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Title", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Title")
+        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Director", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Director")
+        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Year", Odbc.OdbcType.Int)).Value = VideoDataRow("Year")
+        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Rating", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Rating")
+        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@Category", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Category")
+        oOleCmdVideoUp.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoDataRow("VideoId")
 
         ' The genre is stored under the video id, with Contact_Number 0 matching the title's
         ' Custom_Number 0. A title without a C_Genre row updates zero rows here, and the call
         ' returns False even though the title row above was already changed.
         sSQL = "UPDATE C_Genre SET C_Genre= ?  WHERE Client_Id=      ? AND Contact_Number=   0"
         Dim oOleCmdGenreUp As New Odbc.OdbcCommand(sSQL, oOleCon)
-        oOleCmdGenreUp.Parameters.Add(New Odbc.OdbcParameter("@Genre", Odbc.OdbcType.VarChar)).Value = VideoRow("Genre")
-        oOleCmdGenreUp.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoRow("VideoId")
+        oOleCmdGenreUp.Parameters.Add(New Odbc.OdbcParameter("@Genre", Odbc.OdbcType.VarChar)).Value = VideoDataRow("Genre")
+        oOleCmdGenreUp.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoDataRow("VideoId")
 
         Dim bSuccess As Boolean = False
         Try
@@ -663,9 +661,7 @@ Public Class ODBC_Da
 
     Public Function CreateVideoDataRow() As DataRow _
                                             Implements IDataAccess.CreateVideoDataRow
-        Dim oVideoDataTable As DataTable = _
-            m_DaMgr.CreateVideoDataTable
-        CreateVideoDataRow = oVideoDataTable.NewRow
+        CreateVideoDataRow = m_DaMgr.CreateVideoDataTable.NewRow
     End Function
 
     Public ReadOnly Property UDF_Created() As Boolean _
