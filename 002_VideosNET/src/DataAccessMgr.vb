@@ -161,8 +161,8 @@ Public Class DataAccessMgr
         dataSet.Tables.Add(CreateRentalHistoryDataTable())
 
         'Create a data relation
-        Dim VideoIdColumnOfVideoTable As System.Data.DataColumn = CType(dataSet.Tables("Videos").Columns("VideoId"), System.Data.DataColumn)
-        Dim VideoIdColumnOfRentalHistoryTable As System.Data.DataColumn = CType(dataSet.Tables("RentalHistory").Columns("VideoId"), System.Data.DataColumn)
+        Dim VideoIdColumnOfVideoTable As System.Data.DataColumn = dataSet.Tables("Videos").Columns("VideoId")
+        Dim VideoIdColumnOfRentalHistoryTable As System.Data.DataColumn = dataSet.Tables("RentalHistory").Columns("VideoId")
 
         Dim relation As New System.Data.DataRelation("VideoRental", VideoIdColumnOfVideoTable, VideoIdColumnOfRentalHistoryTable)
         dataSet.Relations.Add(relation)

@@ -589,7 +589,7 @@ Public Class ODBC_Da
         Dim oOleCon As OdbcConnection
 
         Dim sDBName As String = _
-            DirectCast(m_DaMgr.MaxApp, Interop.MaxWinLib.IMaxApplication).GetCurrentDbName()
+            m_DaMgr.MaxApp.GetCurrentDbName()
         ' Spaces are removed from the database name to form the DSN name, so "Video Store" becomes
         ' "DSN=VideoStore". Every later method connects with this string, so Open must run first.
         m_ConnStr = "DSN=" & sDBName.Replace(" ", "")
