@@ -3,7 +3,7 @@ Option Explicit On
 
 Imports System
 Imports Microsoft.VisualBasic
-Imports Interop.MaAccessLib 'MaAccess for COM Dynamic Link Library
+Imports MaAccessLib 'MaAccess for COM Dynamic Link Library
 Imports Interop.MaxWinLib
 
 ''' <summary>
