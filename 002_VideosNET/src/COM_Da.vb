@@ -416,12 +416,12 @@ Public Class COM_Da
         '    CC_BPView objects linked to the customer and contract number.
         Dim CI_Custom As CustomIndependent
         Dim CC_BPView As CustomChild
-        Dim DA_BPView As System.Data.DataSet
+        Dim DS_BPView As System.Data.DataSet
         Dim DT_Videos As System.Data.DataTable
         Dim DT_RentalHistory As System.Data.DataTable
         Dim DR As System.Data.DataRow
 
-        DA_BPView = m_DaMgr.CreateBPViewDataSet
+        DS_BPView = m_DaMgr.CreateBPViewDataSet
         CI_Custom = m_MaHost.CreateObject("CustomIndependent", m_LoginStr)
         CC_BPView = m_MaHost.CreateObject("CustomChild", m_LoginStr)
         Dim D As Detail = m_MaHost.CreateObject("Detail", m_LoginStr)
@@ -430,8 +430,8 @@ Public Class COM_Da
             Return Nothing
         End If
 
-        DT_Videos = DA_BPView.Tables("Videos")
-        DT_RentalHistory = DA_BPView.Tables("RentalHistory")
+        DT_Videos = DS_BPView.Tables("Videos")
+        DT_RentalHistory = DS_BPView.Tables("RentalHistory")
 
         ' An empty CustomerId loads every video and leaves RentalHistory empty. Otherwise only
         ' videos this customer and contact have rented are loaded, each with one history row per
@@ -529,7 +529,7 @@ Public Class COM_Da
             CI_Custom.EndSelect()
         End If
 
-        Return DA_BPView
+        Return DS_BPView
     End Function
 
     Public Function Open(Optional ByVal UID As String = "", Optional ByVal Pwd As String = "") As Boolean Implements IDataAccess.Open

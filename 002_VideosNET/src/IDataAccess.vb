@@ -14,7 +14,7 @@ Public Interface IDataAccess
     Function LoadRating() As DataTable
     Function LoadGenre() As DataTable
     ' Video rental management related members
-    Function CheckOut(ByVal VideoId As String, ByVal CustomerId As String, ByVal ContaceNo As Short, ByVal CheckOutDate As Date, ByVal DaysOfRental As Integer) As Boolean
+    Function CheckOut(ByVal VideoId As String, ByVal CustomerId As String, ByVal ContactNo As Short, ByVal CheckOutDate As Date, ByVal DaysOfRental As Integer) As Boolean
     Function CheckIn(ByVal VideoId As String, ByVal CheckInDate As Date) As Boolean
     Function DeleteVideo(ByVal VideoId As String) As Boolean
     Function AddVideo(ByVal VideoDataRow As DataRow) As Boolean

@@ -25,7 +25,7 @@ Public Class NET_Da
 
     Public Function CheckOut(ByVal VideoId As String, _
                              ByVal CustomerId As String, _
-                             ByVal ContaceNo As Short, _
+                             ByVal ContactNo As Short, _
                              ByVal CheckOutDate As Date, _
                              ByVal DaysOfRental As Integer) As Boolean Implements IDataAccess.CheckOut
 

@@ -39,14 +39,14 @@ Public Class ODBC_Da
         oOleCon.ConnectionString = m_ConnStr
 
         Dim sVidChildSQL As String
-        Dim sVidChildUpSQL As String
+        Dim sVideoUpSQL As String
         sVidChildSQL = "UPDATE Custom_Child SET Date3='" & _
             m_DaMgr.GetODBCDateString(CheckInDate) & _
             "' WHERE App_Id='PELRAVEL_BPViewPlugins' AND Entity_Type=1 " & _
             "AND Text1=? AND Date3 is NULL"
         ' Setting Number2 to 1 marks the title available again. CheckOut sets it to 0 and AddVideo
         ' starts new titles at 1.
-        sVidChildUpSQL = "UPDATE Custom_Independent SET Number2=1" & _
+        sVideoUpSQL = "UPDATE Custom_Independent SET Number2=1" & _
             " WHERE App_Id='PELRAVEL_BPViewPlugins_Video'" & _
             " AND Custom_Id=? AND Custom_Number=0"
 
@@ -66,7 +66,7 @@ Public Class ODBC_Da
             End If
 
             If bSuccess = True Then
-                oOleCom.CommandText = sVidChildUpSQL
+                oOleCom.CommandText = sVideoUpSQL
                 If oOleCom.ExecuteNonQuery <= 0 Then
                     bSuccess = False
                 End If
@@ -93,7 +93,7 @@ Public Class ODBC_Da
         Dim oOleCon As New OdbcConnection
         oOleCon.ConnectionString = m_ConnStr
         Dim sVidChildAddSQL As String
-        Dim sVidChildUpSQL As String
+        Dim sVideoUpSQL As String
 
         ' calculate due date from rental date and rental days.
         Dim DueDate As Date
@@ -117,11 +117,11 @@ Public Class ODBC_Da
         oOleAddChildCom.Parameters.Add(New Odbc.OdbcParameter("@DueDate", Odbc.OdbcType.VarChar)).Value = m_DaMgr.GetODBCDateString(DueDate)
 
 
-        sVidChildUpSQL = "UPDATE Custom_Independent SET Number2= 0" & _
+        sVideoUpSQL = "UPDATE Custom_Independent SET Number2= 0" & _
              " WHERE App_Id='PELRAVEL_BPViewPlugins_Video' AND Custom_Id=?" & _
              " AND Custom_Number=0"
 
-        Dim oOleCom As New OdbcCommand(sVidChildUpSQL, oOleCon)
+        Dim oOleCom As New OdbcCommand(sVideoUpSQL, oOleCon)
         oOleCom.Parameters.Add(New Odbc.OdbcParameter("@VideoId", Odbc.OdbcType.VarChar)).Value = VideoId
 
         Dim bSuccess As Boolean = False
