@@ -75,7 +75,7 @@ Public Class COM_Da
         ' CheckFlag (Number2) goes back to 1, meaning in stock. A missing video record makes the
         ' check-in fail even though the rental rows were already stamped.
         If CI.Select(1) Then
-            CI.Number2 = 1
+            CI.Number2 = VideoStatus.CHECK_IN
             If Not CI.Update Then
                 Return False
             End If
@@ -126,7 +126,7 @@ Public Class COM_Da
         ' no rental row.
         If CI.Select(1) Then
             ' CheckFlag 0 means checked out. It is written only after the rental insert succeeds.
-            CI.Number2 = 0
+            CI.Number2 = VideoStatus.CHECK_OUT
         Else
             Return False
         End If
@@ -163,7 +163,7 @@ Public Class COM_Da
         I.Text2 = VideoDataRow("Rating")
         I.Text4 = VideoDataRow("Category")
         ' New videos always start in stock (CheckFlag 1).
-        I.Number2 = 1
+        I.Number2 = VideoStatus.CHECK_IN
 
         D.Clear()
         D.Client_Id = VideoDataRow("VideoId")
@@ -672,7 +672,7 @@ Public Class COM_Da
                 CI_P1.Number1 = DR_Video("Year")
                 CI_P1.Text2 = DR_Video("Rating") & ""
                 CI_P1.Text4 = DR_Video("Category") & ""
-                CI_P1.Number2 = 1
+                CI_P1.Number2 = VideoStatus.CHECK_IN
                 CI_P1.Insert()
 
                 If m_UDF_Created Then

@@ -204,7 +204,7 @@ Friend Module ModMain
         sBuf = sBuf & sCategory & " - $" & CStr(RentalCost(sCategory, iDays))
 
         ' Zero means the note was added.
-        msg = g_MaxRec.AddNote2(sBuf, , 0, "Video")
+        msg = g_MaxRec.AddNote2(sBuf, , NOTE_TYPE_VIDEO_CODE, NOTE_TYPE_VIDEO_STR)
 
         If msg <> 0 Then
             MsgBox("A problem was encountered when logging this transaction. " & _
@@ -231,7 +231,7 @@ Friend Module ModMain
             sBuf = sBuf & "Returned on Time"
         End If
 
-        msg = g_MaxRec.AddNote2(sBuf, , 0, "Video")
+        msg = g_MaxRec.AddNote2(sBuf, , NOTE_TYPE_VIDEO_CODE, NOTE_TYPE_VIDEO_STR)
 
         If msg <> 0 Then
             MsgBox("A problem was encountered when logging this transaction. " & _
