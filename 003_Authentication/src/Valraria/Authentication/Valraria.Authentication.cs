@@ -617,7 +617,7 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
             }
         }
 
-        public static void AddFailureAttemptUserInfo(bool windowsAuthentication, String m_ABName, String AppName, String m_UserID)
+        public static void AddFailureAttemptUserInfo(bool windowsAuthentication, String abName, String AppName, String userID)
         {
             string localConnectionString = GetConnectionString(windowsAuthentication);
 
@@ -630,8 +630,8 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
                     string cmdText = "INSERT INTO dbo.Login_Failures_Tbl ([Database], [User_Id], [Application], [Create_Date]) VALUES(@param1,@param2,@param3,@param4)";
                     SqlCommand cmd = new SqlCommand(cmdText, myConnection);
 
-                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
-                    cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12 ).Value = m_UserID.ToUpper();
+                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = abName;
+                    cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12 ).Value = userID.ToUpper();
                     cmd.Parameters.Add("@param3", SqlDbType.VarChar, 128).Value = AppName;
                     cmd.Parameters.Add("@param4", SqlDbType.DateTime).Value     = DateTime.UtcNow;
 
@@ -648,7 +648,7 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
         }
 
         //Delete all failure attempted user info
-        public static void DeleteFailureAttemptUserInfo(bool windowsAuthentication, String m_ABName, String m_UserID)
+        public static void DeleteFailureAttemptUserInfo(bool windowsAuthentication, String abName, String userID)
         {
             string localConnectionString = GetConnectionString(windowsAuthentication);
 
@@ -660,8 +660,8 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
 
                     SqlCommand cmd  = myConnection.CreateCommand();
                     cmd.CommandText = "DELETE FROM dbo.Login_Failures_Tbl WHERE [Database] = @param1 AND [User_Id] = @param2";
-                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
-                    cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12).Value  = m_UserID.ToUpper();
+                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = abName;
+                    cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12).Value  = userID.ToUpper();
                     cmd.ExecuteNonQuery();
 
                     // Close the connection
@@ -674,7 +674,7 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
         }
 
         //Get failure attempted user info
-        public static FailureUserInfo GetFailureUserInfo(bool windowsAuthentication, String m_ABName, String m_UserID)
+        public static FailureUserInfo GetFailureUserInfo(bool windowsAuthentication, String abName, String userID)
         {
             string localConnectionString = GetConnectionString(windowsAuthentication);
 
@@ -687,8 +687,8 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
 
                     SqlCommand cmd = myConnection.CreateCommand();
                     cmd.CommandText = "SELECT COUNT(Record_Id) as Failures, MAX(Create_Date) as LastFailedLogin\r\nFROM\r\n       dbo.Login_Failures_Tbl\r\nWHERE\r\n       [Database] = @param1 AND [User_Id] = @param2\r\nGROUP BY\r\n       [Database], [User_Id]";
-                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
-                    cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12).Value = m_UserID.ToUpper();
+                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = abName;
+                    cmd.Parameters.Add("@param2", SqlDbType.VarChar, 12).Value = userID.ToUpper();
                     SqlDataReader sqlReader = cmd.ExecuteReader();
 
                     if (sqlReader.Read())
@@ -697,7 +697,7 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
                         DateTime failureDateTime = sqlReader.GetDateTime(1);
                         failureDateTime = failureDateTime.ToLocalTime();
 
-                        failureUserInfo = new FailureUserInfo(m_UserID.ToUpper(), failureNum, failureDateTime);
+                        failureUserInfo = new FailureUserInfo(userID.ToUpper(), failureNum, failureDateTime);
                     }
                     sqlReader.Close();
 
@@ -713,7 +713,7 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
         }
 
         //Get all failure attempted user infos by address book
-        public static List<FailureUserInfo> GetAllFailureUserInfoByAB(bool windowsAuthentication, String m_ABName)
+        public static List<FailureUserInfo> GetAllFailureUserInfoByAB(bool windowsAuthentication, String abName)
         {
             string localConnectionString = GetConnectionString(windowsAuthentication);
 
@@ -727,7 +727,7 @@ WHERE [UserId] = @USERID AND [Database] = @DATABASE AND [Server] = @SERVER";
 
                     SqlCommand cmd = myConnection.CreateCommand();
                     cmd.CommandText = "SELECT COUNT(Record_Id) as Failures, [User_Id], MAX(Create_Date) as LastFailedLogin\r\nFROM\r\n       dbo.Login_Failures_Tbl\r\nWHERE\r\n       [Database] = @param1\r\nGROUP BY\r\n       [Database], [User_Id]";
-                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = m_ABName;
+                    cmd.Parameters.Add("@param1", SqlDbType.VarChar, 128).Value = abName;
                     SqlDataReader sqlReader = cmd.ExecuteReader();
 
                     while (sqlReader.Read())

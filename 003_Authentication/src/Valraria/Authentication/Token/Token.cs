@@ -66,12 +66,12 @@ namespace Valraria.Authentication.Token
         }
 
 
-        public string GetUserId(string m_token)
+        public string GetUserId(string token)
         {
             //
             // Get the userid.
             //
-            ValrariaIdentity identity = GetIdentity(m_token);
+            ValrariaIdentity identity = GetIdentity(token);
             if (identity == null)
             {
                 return null;
@@ -82,12 +82,12 @@ namespace Valraria.Authentication.Token
             }
         }
 
-        public string GetDatabase(string m_token)
+        public string GetDatabase(string token)
         {
             //
             // Get the database.
             //
-            ValrariaIdentity identity = GetIdentity(m_token);
+            ValrariaIdentity identity = GetIdentity(token);
             if (identity == null)
             {
                 return null;
@@ -98,12 +98,12 @@ namespace Valraria.Authentication.Token
             }
         }
 
-        public string GetServer(string m_token)
+        public string GetServer(string token)
         {
             //
             // Get the server.
             //
-            ValrariaIdentity identity = GetIdentity(m_token);
+            ValrariaIdentity identity = GetIdentity(token);
             if (identity == null)
             {
                 return null;
@@ -120,23 +120,23 @@ namespace Valraria.Authentication.Token
         }
 
         // Private implementation
-        private ValrariaIdentity GetIdentity(string m_token)
+        private ValrariaIdentity GetIdentity(string token)
         {
             //
             // Make sure we have a token
             //
-            if (m_token == null)
+            if (token == null)
             {
                 return null;
             }
             //
             // Make sure the token is valid
             //
-            if (m_token.Length != TOKENLENGTH)
+            if (token.Length != TOKENLENGTH)
             {
                 return null;
             }
-            if (!SafeString(m_token))
+            if (!SafeString(token))
             {
                 return null;
             }
@@ -144,11 +144,11 @@ namespace Valraria.Authentication.Token
             ValrariaIdentity mi = null;
             try
             {
-                if (!GetFromCache(m_token, out mi))
+                if (!GetFromCache(token, out mi))
                 {
                     // A failed database read is swallowed by the catch below, and the caller gets
                     // null.
-                    GetFromDatabase(m_token, out mi);
+                    GetFromDatabase(token, out mi);
                 }
             }
             catch (Exception)
@@ -157,7 +157,7 @@ namespace Valraria.Authentication.Token
             return mi;
         }
 
-        private bool GetFromCache(string m_token, out ValrariaIdentity identity)
+        private bool GetFromCache(string token, out ValrariaIdentity identity)
         {
             // Lazy creation sets the dictionary only while it is still null, so two first callers
             // share one instance.
@@ -178,9 +178,9 @@ namespace Valraria.Authentication.Token
             {
                 try
                 {
-                    if (cachedTokens.ContainsKey(m_token))
+                    if (cachedTokens.ContainsKey(token))
                     {
-                        TokenState state = cachedTokens[m_token];
+                        TokenState state = cachedTokens[token];
                         if (state.expires > now)
                         {
                             identity = state.identity;
@@ -191,7 +191,7 @@ namespace Valraria.Authentication.Token
                             //
                             // prcoess expired token
                             //
-                            cachedTokens.Remove(m_token);
+                            cachedTokens.Remove(token);
                         }
                     }
                     //
@@ -225,16 +225,16 @@ namespace Valraria.Authentication.Token
             return valid;
         }
 
-        private void GetFromDatabase(string m_token, out ValrariaIdentity identity)
+        private void GetFromDatabase(string token, out ValrariaIdentity identity)
         {
             TokenState state = null;
             identity = null;
-            using (SqlConnection connection = new SqlConnection(GetTokenConnectionString(m_token)))
+            using (SqlConnection connection = new SqlConnection(GetTokenConnectionString(token)))
             {
                 connection.Open();
                 SqlCommand command = connection.CreateCommand();
                 command.CommandText = "SELECT [UserId], [Database], [Server], createTime, refreshTime FROM " + TOKEN_SQL_TABLE_NAME + " WHERE token=@TOKEN";
-                command.Parameters.Add(new SqlParameter("@TOKEN", System.Data.SqlDbType.VarChar) { SqlValue = m_token });
+                command.Parameters.Add(new SqlParameter("@TOKEN", System.Data.SqlDbType.VarChar) { SqlValue = token });
                 using (SqlDataReader reader = command.ExecuteReader())
                 {
                     if (reader.Read())
@@ -267,9 +267,9 @@ namespace Valraria.Authentication.Token
                             {
                                 // Another thread may have cached the token since the cache check;
                                 // the first entry is kept and this one is dropped.
-                                if (!cachedTokens.ContainsKey(m_token))
+                                if (!cachedTokens.ContainsKey(token))
                                 {
-                                    cachedTokens.Add(m_token, state);
+                                    cachedTokens.Add(token, state);
                                 }
                             }
                             identity = state.identity;
@@ -308,7 +308,7 @@ namespace Valraria.Authentication.Token
         //
         // Get connection string for specific token.
         //
-        private string GetTokenConnectionString(string m_token)
+        private string GetTokenConnectionString(string token)
         {
             //
             // Note that we could, in theory, have more than just these strings...
@@ -317,7 +317,7 @@ namespace Valraria.Authentication.Token
             InitConnectionStrings();
 
             // default to SQL server authentication for backwards compatibility
-            bool bWindowsAuthentication = (m_token.Substring(19, 1) == "w");
+            bool bWindowsAuthentication = (token.Substring(19, 1) == "w");
             if (!bWindowsAuthentication)
             {
                 return _connectionString;
