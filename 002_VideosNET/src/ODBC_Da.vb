@@ -34,7 +34,7 @@ Public Class ODBC_Da
                             ByVal CheckInDate As Date) _
                             As Boolean _
                             Implements IDataAccess.CheckIn
-        '    D o   a   c h e c k - i n   a c t i o n.
+        ' Do a check-in action.
         Dim oOleCon As New OdbcConnection
         oOleCon.ConnectionString = m_ConnStr
 
@@ -88,8 +88,8 @@ Public Class ODBC_Da
                              As Boolean _
                              Implements IDataAccess.CheckOut
 
-        ' D o   a   c h e c k - o u t   a c t i o n.
-        ' D a t a  C h a n g e :   a   r e c o r d   A D D E D   t o   C u s t o m _ C h l d 
+        ' Do a check-out action.
+        ' Data change: a record ADDED to Custom_Child
         Dim oOleCon As New OdbcConnection
         oOleCon.ConnectionString = m_ConnStr
         Dim sVidChildAddSQL As String
@@ -311,7 +311,7 @@ Public Class ODBC_Da
         VidDataRow = CreateVideoDataRow()
 
 
-        '    D o   a   s e l e c t   w h e r e   V i d e o I d = X Q A 1
+        ' Do a select where VideoId=XQA1
         Dim sVideoNumSQL As String = "SELECT * " & _
             "FROM Custom_Independent WHERE App_Id='PELRAVEL_BPViewPlugins_Video' AND Custom_Id=?" & _
             " AND Custom_Number=0"
